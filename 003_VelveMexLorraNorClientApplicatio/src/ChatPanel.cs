@@ -60,7 +60,7 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 		private string regexEmoticonString = "";
 		private bool emoticonsEnabled = true;
 
-		private static string[,] EmoticonsConversionTable = new string[97, 2] {
+		internal static string[,] EmoticonsConversionTable = new string[97, 2] {
 				{"(dog)", "(dog)"},
 				{"(&amp;)", "(dog)"}, // <-- & in HTML diventa &amp; ed è un caso speciale
 				{"<:o)", "(prt)"},
@@ -238,6 +238,7 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 			set
 			{
 				this.antiFloodTiming = value;
+				this.antiFloodTimer.Interval = value;
 			}
 		}
 		#endregion
