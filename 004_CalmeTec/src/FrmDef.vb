@@ -119,7 +119,9 @@ Public Class FrmDef
 
         Select Case IdOp
             Case 0
+                ' The confirmed selection stays in clEvent for the caller to load.
                 Me.Close()
+                Exit Sub
             Case 2
                 If lstSource.SelectedItem Is Nothing Then Exit Sub
                 clEvent.SourceName = lstSource.SelectedItems(0)
@@ -157,6 +159,13 @@ Public Class FrmDef
         clEvent.Log = strOldLog
         clEvent.SourceName = strOldSource
 
+    End Sub
+
+    Private Sub cmdSfoglia_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdSfoglia.Click
+        Dim dlgSalva As New SaveFileDialog
+        dlgSalva.FileName = txtFileName.Text
+        If dlgSalva.ShowDialog(Me) = DialogResult.OK Then txtFileName.Text = dlgSalva.FileName
+        dlgSalva.Dispose()
     End Sub
 
     Private Sub cboNM_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cboNM.SelectedIndexChanged

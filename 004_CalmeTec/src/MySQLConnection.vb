@@ -122,6 +122,7 @@ Public Class MySQLConnection
         StrConex = "Server=" + DBServer + ";Database=" + DBName + _
                    ";Uid=" + Username + ";Pwd=" + Password + _
                    ";Charset=utf8;Pooling=false;"
+        If Port.Trim <> "" Then StrConex = StrConex & "Port=" & Port & ";"
 
         Conn = New MySql.Data.MySqlClient.MySqlConnection(StrConex)
         Conn.ConnectionString = StrConex

@@ -51,8 +51,8 @@ Public Class OTP
         Dim l_sOTP As String = "", l_bValid As Boolean = False, l_lCharacter As Long, I As Int32
 
         l_bValid = False
-        ' The loop yields Lenght + 1 characters, e.g. 8 gives 9. A value of -1 gives "".
-        For I = 0 To Lenght
+        ' The loop yields Lenght characters; 0 or less gives "".
+        For I = 1 To Lenght
             l_bValid = False
 
             Do While l_bValid = False

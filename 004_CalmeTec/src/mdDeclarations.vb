@@ -43,7 +43,7 @@ Module ModDeclarations
 
                     If Merged = False Then
                         'Non fondendosi con nessun elemento lo aggiungo all'elemento di Window
-                        MdiMenuItem.MenuItems.Add(CloneObject.Index, CloneObject)
+                        MdiMenuItem.MenuItems.Add(CloneObject.Index, CloneObject.CloneMenu())
                     End If
                 End If
             End If
