@@ -36,6 +36,8 @@ Public Class FrmMain
         If strLog = "" Then Exit Sub
         Dim strSource As String = InputBox("Nome dell'applicazione:", "Nuovo log")
         If strSource = "" Then Exit Sub
+        ' InserNewLog refuses an existing application: the viewer then shows the log it belongs to.
+        If EventLog.SourceExists(strSource, clEvent.MachineName) Then strLog = EventLog.LogNameFromSourceName(strSource, clEvent.MachineName)
         clEvent.Log = strLog
         clEvent.SourceName = strSource
         clEvent.InserNewLog()

@@ -33,6 +33,8 @@ Public Class cEventManager
                 'e in pratica accodo un'ulteriore
                 'elemento al MainMenu del Form Padre.
                 MergeMenuItem(mymenu.MenuItems(0), FrmEvent.mnuFile)
+                ' The items are in the owner's menu now: Windows Forms' own MDI merge leaves the File menu out.
+                FrmEvent.mnuFile.MergeType = MenuMerge.Remove
                 ' Show returns at once, and the form stays open as an MDI child.
                 FrmEvent.Show()
 

@@ -58,6 +58,14 @@ Public Class EventTests
         Return menu.MenuItems(0).MenuItems.Cast(Of MenuItem)().First(Function(m) m.Text = text)
     End Function
 
+    ''' <summary>An InputBox answered with the text typed.</summary>
+    Private Shared Function Typed(ByVal text As String) As Tuple(Of String, Action(Of Form))
+        Return [On]("Form", Sub(f)
+                                f.Controls.OfType(Of TextBox)().First().Text = text
+                                CType(f.AcceptButton, Button).PerformClick()
+                            End Sub)
+    End Function
+
     <Fact>
     Sub C14_FrmMain_opens_lists_sorts_shows_exports_and_clears_a_log()
         FreshLog()
@@ -88,6 +96,14 @@ Public Class EventTests
         lvw.Items(0).Selected = True
         Item(frm.Menu, "P&roprietà").PerformClick()
         Assert.Equal({"Warning|ViewerSrc|b"}, shown)
+
+        ' Nuovo log for an existing application is refused, and the viewer shows that application's log.
+        Dim refused As New List(Of String)
+        Answer(Typed("LogInesistente"), Typed("AltraSrc"), CloseBox(refused))
+        Item(frm.Menu, "&Nuovo log...").PerformClick()
+        Assert.Equal({"Log esistente"}, refused)
+        Assert.Equal({"AltraSrc", "AltraSrc"}, lvw.Items.Cast(Of ListViewItem)().Select(Function(i) i.SubItems(3).Text))
+        Assert.EndsWith(LogName & " \ AltraSrc", frm.Text)
 
         Dim boxes As New List(Of String)
         Dim app As String = Path.Combine(NewDir(), "app.txt"), all As String = Path.Combine(NewDir(), "all.txt")
@@ -121,6 +137,7 @@ Public Class EventTests
         Assert.Contains("P&ulisci log...", texts)
         Assert.DoesNotContain("-", texts)
         Assert.Single(texts, "&Esci")
+        Assert.Equal(1, child.MergedMenu.MenuItems.Count)
         ' The owner gets copies: the viewer keeps its own menu, and closing it leaves the owner's intact.
         Assert.Empty(owner.Menu.MenuItems(0).MenuItems.Cast(Of MenuItem)().Intersect(child.Menu.MenuItems(0).MenuItems.Cast(Of MenuItem)()))
         Assert.Equal(11, child.Menu.MenuItems(0).MenuItems.Count)
