@@ -87,6 +87,10 @@ namespace VelveMex.LorraNor.ClientApplication
 			{
 				this.Connect(values[0].Trim(), values[1]);
 			}
+			else if (values != null)
+			{
+				this.Tell("Accesso negato: scrivi il nome utente.");
+			}
 		}
 
 		private void OnMenuFileDisconnect(object sender, EventArgs e)

@@ -733,6 +733,7 @@ namespace VelveMex.LorraNor.ClientApplication
 			this.inviaUnMessaggioIstantaneoToolStripMenuItem1.Size = new System.Drawing.Size( 226, 22 );
 			this.statusMessage1.SetStatusMessage( this.inviaUnMessaggioIstantaneoToolStripMenuItem1, null );
 			this.inviaUnMessaggioIstantaneoToolStripMenuItem1.Text = "Invia un messaggio privato...";
+			this.inviaUnMessaggioIstantaneoToolStripMenuItem1.Click += new System.EventHandler( this.OnMenuContactsSendInstantMessage );
             this.autoEnableManager.SetAutoEnable(this.statoPersonaleToolStripMenuItem1, Extenders.EnableType.OnlyWhenConnected);
 			this.statoPersonaleToolStripMenuItem1.DropDownItems.AddRange( new System.Windows.Forms.ToolStripItem[ ] {
             this.inLineaToolStripMenuItem1,

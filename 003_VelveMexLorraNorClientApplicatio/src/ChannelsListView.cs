@@ -23,14 +23,13 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 	}
 
 	/// <summary>
-	/// Lists the rooms, one row per channel id with its name and users count. A double-click on a
+	/// Lists the rooms, one row per channel id with its name. A double-click on a
 	/// room, or the context-menu item, raises EnterChannelClick for the selected room.
 	/// </summary>
 	public class ChannelsListView : UserControl
 	{
 		// Cells Indexes
 		private static int CELL_NAME = 0;
-		private static int CELL_USERS = 1;
 
 		public event ChannelsListEventHandler EnterChannelClick;
 
@@ -38,7 +37,6 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 		private XPTable.Models.ColumnModel colModelChannels;
 		private XPTable.Models.TableModel tblModelChannels;
 		private XPTable.Models.TextColumn colChannelName;
-		private XPTable.Models.NumberColumn colUsers;
 		private System.ComponentModel.IContainer components;
 		private System.Windows.Forms.ContextMenuStrip ctxMenuChannels;
 		private System.Windows.Forms.ToolStripMenuItem enterChannelMenuItem;
@@ -62,7 +60,6 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 			this.tblChannels = new XPTable.Models.Table();
 			this.colModelChannels = new XPTable.Models.ColumnModel();
 			this.colChannelName = new XPTable.Models.TextColumn();
-			this.colUsers = new XPTable.Models.NumberColumn();
 			this.tblModelChannels = new XPTable.Models.TableModel();
 			this.ctxMenuChannels.SuspendLayout();
 			((System.ComponentModel.ISupportInitialize)(this.tblChannels)).BeginInit();
@@ -103,8 +100,7 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 			// colModelChannels
 			// 
 			this.colModelChannels.Columns.AddRange(new XPTable.Models.Column[] {
-				this.colChannelName,
-				this.colUsers});
+				this.colChannelName});
 			// 
 			// colChannelName
 			// 
@@ -112,13 +108,6 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 			this.colChannelName.Text = "Stanza";
 			this.colChannelName.ToolTipText = "Stanza";
 			this.colChannelName.Width = 200;
-			// 
-			// colUsers
-			// 
-			this.colUsers.Editable = false;
-			this.colUsers.Text = "Utenti";
-			this.colUsers.ToolTipText = "Utenti nella stanza";
-			this.colUsers.Width = 50;
 			// 
 			// tblModelChannels
 			// 
@@ -168,18 +157,11 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 			}
 		}
 
-		public bool EnterChannelEnabled
-		{
-			get {return this.enterChannelMenuItem.Enabled;}
-			set {this.enterChannelMenuItem.Enabled = value;}
-		}
-
 		#endregion
 
 		#region Delegate
 
-		private delegate void AddChannelCallback(Guid channelId, string channelName, int usersCount);
-		private delegate void UpdateChannelCallback(Guid channelId, int usersCount);
+		private delegate void AddChannelCallback(Guid channelId, string channelName);
 		private delegate void RemoveChannelCallback(Guid channelId);
 		private delegate void ClearChannelsCallback();
 
@@ -196,20 +178,15 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 
 		#region Metodi Pubblici
 
-		public void AddChannel(Guid channelId, string channelName)
-		{
-			AddChannel(channelId, channelName, 0);
-		}
-
 		/// <summary>
-		/// Adds the room, or renames it and sets its users count when the id is already listed.
+		/// Adds the room, or renames it when the id is already listed.
 		/// </summary>
-		public void AddChannel(Guid channelId, string channelName, int usersCount)
+		public void AddChannel(Guid channelId, string channelName)
 		{
 			if (this.tblChannels.InvokeRequired == true)
 			{
 				AddChannelCallback d = new AddChannelCallback(AddChannel);
-				this.Invoke(d, new object[] {channelId, channelName, usersCount});
+				this.Invoke(d, new object[] {channelId, channelName});
 			}
 			else
 			{
@@ -223,7 +200,6 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 					XPTable.Models.Cell cellName = new XPTable.Models.Cell(channelName);
 					cellName.ToolTipText = channelName;
 					row.Cells.Add(cellName);
-					row.Cells.Add(new XPTable.Models.Cell((object)usersCount));
 					this.tblModelChannels.Rows.Add(row);
 
 					int sortColumn = this.tblChannels.SortingColumn;
@@ -233,28 +209,6 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 				{
 					this.tblModelChannels.Rows[index].Cells[CELL_NAME].Text = channelName;
 					this.tblModelChannels.Rows[index].Cells[CELL_NAME].ToolTipText = channelName;
-					this.tblModelChannels.Rows[index].Cells[CELL_USERS].Data = usersCount;
-				}
-			}
-		}
-
-		/// <summary>
-		/// An unknown id does nothing.
-		/// </summary>
-		public void UpdateChannel(Guid channelId, int usersCount)
-		{
-			if (this.tblChannels.InvokeRequired == true)
-			{
-				UpdateChannelCallback d = new UpdateChannelCallback(UpdateChannel);
-				this.Invoke(d, new object[] {channelId, usersCount});
-			}
-			else
-			{
-				int index = GetIndexOf(channelId);
-
-				if (index != -1)
-				{
-					this.tblModelChannels.Rows[index].Cells[CELL_USERS].Data = usersCount;
 				}
 			}
 		}
@@ -307,8 +261,8 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 
 		protected override void OnLayout(LayoutEventArgs e)
 		{
-			// The room name takes the width the users count leaves.
-			int colChannelNameWidth = this.ClientSize.Width - this.colUsers.Width - 20;
+			// The room name takes the whole width.
+			int colChannelNameWidth = this.ClientSize.Width - 20;
 			if (colChannelNameWidth > 0) this.colChannelName.Width = colChannelNameWidth;
 			base.OnLayout(e);
 		}

@@ -340,7 +340,7 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 			{
 				if (!this.EmoticonsEnabled())
 				{
-					message = message.Replace("<emo id=\"", "").Replace("\" />", "");
+					message = Regex.Replace(message, "<emo id=\"([^\"]*)\" />", "$1");
 				}
 				XmlElement chatMessageNode = this.document.CreateElement("chatmessage");
 				XmlAttribute timestampAttribute = this.document.CreateAttribute("timestamp");

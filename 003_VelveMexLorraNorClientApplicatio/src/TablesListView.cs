@@ -5,46 +5,14 @@ using System.Windows.Forms;
 namespace VelveMex.LorraNor.ClientApplication.Controls
 {
 	/// <summary>
-	/// The seats of a table, in the order of their columns in TablesListView.
-	/// </summary>
-	public enum TablePosition
-	{
-		North,
-		East,
-		South,
-		West
-	}
-
-	public delegate void TablesListEventHandler(object sender, TablesListEventArgs e);
-
-	public class TablesListEventArgs : EventArgs
-	{
-		private Guid tableId;
-		private string tableName;
-
-		public TablesListEventArgs(Guid tableId, string tableName)
-		{
-			this.tableId = tableId;
-			this.tableName = tableName;
-		}
-
-		public Guid TableId { get { return this.tableId; } }
-
-		public string TableName { get { return this.tableName; } }
-	}
-
-	/// <summary>
 	/// Lists a room's tables, one row per table id, with who sits North, East, South and West. The
 	/// context menu is the host's: a right click selects the row under the mouse first.
 	/// </summary>
 	public class TablesListView : UserControl
 	{
-		// Cells Indexes: the seats follow, in TablePosition order
+		// Cells Indexes: the seats follow, North, East, South, West
 		private static int CELL_NAME = 0;
 		private static int CELL_FIRST_SEAT = 1;
-
-		public event TablesListEventHandler SelectedTableChanged;
-		public event TablesListEventHandler TableDoubleClick;
 
 		private XPTable.Models.Table tblTables;
 		private XPTable.Models.ColumnModel colModelTables;
@@ -86,8 +54,6 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 			this.tblTables.SortedColumnBackColor = System.Drawing.Color.Transparent;
 			this.tblTables.TabIndex = 1;
 			this.tblTables.TableModel = this.tblModelTables;
-			this.tblTables.SelectionChanged += new System.EventHandler(this.OnTableSelectionChanged);
-			this.tblTables.DoubleClick += new System.EventHandler(this.OnTableDoubleClick);
 			// 
 			// colModelTables
 			// 
@@ -146,25 +112,11 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 			}
 		}
 
-		/// <summary>
-		/// Returns null when nothing is selected.
-		/// </summary>
-		public string SelectedTableName
-		{
-			get
-			{
-				XPTable.Models.Row[] rows = this.tblModelTables.Selections.SelectedItems;
-				return rows.Length > 0 ? rows[0].Cells[CELL_NAME].Text : null;
-			}
-		}
-
 		#endregion
 
 		#region Delegate
 
 		private delegate void AddTableCallback(Guid tableId, string tableName, string north, string east, string south, string west);
-		private delegate void SetPlayerCallback(Guid tableId, TablePosition position, string userName);
-		private delegate void RemoveTableCallback(Guid tableId);
 		private delegate void ClearTablesCallback();
 
 		#endregion
@@ -222,57 +174,6 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 			}
 		}
 
-		/// <summary>
-		/// Seats a player (a null or empty name frees the seat). An unknown id does nothing.
-		/// </summary>
-		public void SetPlayer(Guid tableId, TablePosition position, string userName)
-		{
-			if (this.tblTables.InvokeRequired == true)
-			{
-				SetPlayerCallback d = new SetPlayerCallback(SetPlayer);
-				this.Invoke(d, new object[] {tableId, position, userName});
-			}
-			else
-			{
-				int index = GetIndexOf(tableId);
-
-				if (index != -1)
-				{
-					SetSeat(this.tblModelTables.Rows[index].Cells[CELL_FIRST_SEAT + (int)position], userName);
-				}
-			}
-		}
-
-		/// <summary>
-		/// Returns who sits there: an empty string for a free seat, null for an unknown table.
-		/// </summary>
-		public string GetPlayer(Guid tableId, TablePosition position)
-		{
-			int index = GetIndexOf(tableId);
-			return index == -1 ? null : this.tblModelTables.Rows[index].Cells[CELL_FIRST_SEAT + (int)position].Text;
-		}
-
-		/// <summary>
-		/// An unknown id does nothing.
-		/// </summary>
-		public void RemoveTable(Guid tableId)
-		{
-			if (this.tblTables.InvokeRequired == true)
-			{
-				RemoveTableCallback d = new RemoveTableCallback(RemoveTable);
-				this.Invoke(d, new object[] {tableId});
-			}
-			else
-			{
-				int index = GetIndexOf(tableId);
-
-				if (index != -1)
-				{
-					this.tblModelTables.Rows.RemoveAt(index);
-				}
-			}
-		}
-
 		public void Clear()
 		{
 			if (this.tblTables.InvokeRequired == true)
@@ -283,46 +184,6 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 			else
 			{
 				this.tblModelTables.Rows.Clear();
-			}
-		}
-
-		#endregion
-
-		#region Metodi Protetti
-
-		protected virtual void OnSelectedTableChanged(TablesListEventArgs e)
-		{
-			if (this.SelectedTableChanged != null)
-			{
-				this.SelectedTableChanged(this, e);
-			}
-		}
-
-		protected virtual void OnTableDoubleClick(TablesListEventArgs e)
-		{
-			if (this.TableDoubleClick != null)
-			{
-				this.TableDoubleClick(this, e);
-			}
-		}
-
-		#endregion
-
-		#region Eventi
-
-		private void OnTableSelectionChanged(object sender, EventArgs e)
-		{
-			this.OnSelectedTableChanged(new TablesListEventArgs(this.SelectedTableId, this.SelectedTableName));
-		}
-
-		/// <summary>
-		/// Raises no event when nothing is selected.
-		/// </summary>
-		private void OnTableDoubleClick(object sender, EventArgs e)
-		{
-			if (this.tblModelTables.Selections.SelectedItems.Length > 0)
-			{
-				this.OnTableDoubleClick(new TablesListEventArgs(this.SelectedTableId, this.SelectedTableName));
 			}
 		}
 

@@ -24,6 +24,9 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 		private static int CELL_PLAYEDMATCHES = 4;
 		private static int CELL_SEX = 5;
 		private static int CELL_PROVINCE = 6;
+
+		// The Stato personale captions of Busy, BeRightBack, Away, OnPhone and OnLunch, in that order.
+		private static readonly string[] PersonalStatusCaptions = { "Occupato", "Torno subito", "Non al computer", "Al telefono", "A pranzo" };
 		
 		// Events
 		public event UsersListEventHandler SendPrivateMessageClick;
@@ -937,7 +940,8 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 		}
 
 		/// <summary>
-		/// A status not listed in the switch returns a null image and an empty tooltip.
+		/// The personal statuses, from Busy on, share the Online image; their tooltip is their caption in the
+		/// main window's Stato personale menu.
 		/// </summary>
 		private Image GetStatusImage(UserStatus status, out string tooltipText)
 		{
@@ -968,6 +972,16 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 				{
 					returnImage = Properties.Resources.Observing;
 					tooltipText = "Sta osservando una partita";
+					break;
+				}
+				case UserStatus.Busy:
+				case UserStatus.BeRightBack:
+				case UserStatus.Away:
+				case UserStatus.OnPhone:
+				case UserStatus.OnLunch:
+				{
+					returnImage = Properties.Resources.Online;
+					tooltipText = PersonalStatusCaptions[status - UserStatus.Busy];
 					break;
 				}
 			}

@@ -199,7 +199,7 @@ namespace VelveMex.LorraNor.GameServer
 				Refuse(user, "Il posto " + AppProtocol.Seats[seat].ToUpper() + " di " + table.Name + " è occupato.");
 				return;
 			}
-			LeaveTables(user.Username, Guid.Empty, t => t != table);
+			LeaveTables(user.Username, Guid.Empty, t => true);
 			if (seat >= 0)
 			{
 				table.Seats[seat] = user.Username;

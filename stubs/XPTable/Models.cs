@@ -187,7 +187,7 @@ namespace XPTable.Models
 		private void Unlink(Row row)
 		{
 			row.Model = null;
-			if (owner.Selections.Remove(row) && owner.Table != null) owner.Table.RaiseSelectionChanged();
+			if (owner.Selections.Remove(row) && owner.Table != null) owner.Table.Invalidate();
 		}
 
 		/// <summary>Stable reorder of the rows.</summary>

@@ -99,6 +99,12 @@ namespace VelveMex.LorraNor.Tests
 			return Ui.Field<TableModel>(Ui.Field<UsersListView>(w, list), "tblModelUsers").Rows.FirstOrDefault(r => r.Cells[1].Text == name);
 		}
 
+		static string Seat(LorraNorMainWnd w, Guid table, int seat)
+		{
+			Row row = Ui.Field<TableModel>(Ui.Field<TablesListView>(w, "tablesListView"), "tblModelTables").Rows.FirstOrDefault(r => (Guid)r.Tag == table);
+			return row == null ? null : row.Cells[1 + seat].Text;
+		}
+
 		static void Select(Control list, string model, Func<Row, bool> which)
 		{
 			TableModel m = Ui.Field<TableModel>(list, model);
@@ -147,6 +153,8 @@ namespace VelveMex.LorraNor.Tests
 			WithWindows(2, w =>
 			{
 				ToolStripStatusLabel status = Ui.Field<ToolStripStatusLabel>(w[0], "mainStatusLabel");
+				Ui.AcceptDialogs(() => Item(w[0], "mnuFileConnect").PerformClick());
+				Assert.Contains("scrivi il nome utente", status.Text);
 				Ui.AcceptDialogs(() => Assert.False(w[0].Connect("zed", "wrong")));
 				Assert.Contains("password non validi", status.Text);
 				Ui.AcceptDialogs(() => Assert.False(w[0].Connect("late", "pw")));
@@ -175,6 +183,8 @@ namespace VelveMex.LorraNor.Tests
 				ConnectBoth(w, "amy", "ben");
 				Assert.Equal(3, UserRow(w[0], "usersOnlineList", "ben").Cells[4].Data);
 				Assert.Equal("Utenti online: 2", Ui.Field<ToolStripStatusLabel>(w[0], "usersOnlineStatusLabel").Text);
+				Ui.AcceptDialogs(() => Item(w[0], "inviaUnMessaggioIstantaneoToolStripMenuItem1").PerformClick());
+				Assert.Equal("Scegli prima un utente nella lista.", Ui.Field<ToolStripStatusLabel>(w[0], "mainStatusLabel").Text);
 				Assert.Contains("ben è entrato.", Conversation(w[0], "chatPanelMain"));
 				Assert.DoesNotContain("amy è entrato.", Conversation(w[1], "chatPanelMain"));
 
@@ -206,8 +216,7 @@ namespace VelveMex.LorraNor.Tests
 				GameServerGets(AppProtocol.Tables);
 				GameServerSends(AppProtocol.Tables, AppProtocol.UserGuid("cat"), Guid.Empty, "<tables room=\"" + room +
 					"\"><table id=\"" + table + "\" room=\"" + room + "\" name=\"Tavolo 1\" n=\"dan\" e=\"\" s=\"\" w=\"\" observers=\"\"/></tables>");
-				TablesListView tables = Ui.Field<TablesListView>(w[0], "tablesListView");
-				Until(() => tables.GetPlayer(table, TablePosition.North) == "dan");
+				Until(() => Seat(w[0], table, 0) == "dan");
 				Assert.NotNull(UserRow(w[0], "usersInChannelList", "dan"));
 				Until(() => UserRow(w[1], "usersInChannelList", "cat") != null);
 				Assert.Equal("Chat - Sala Blu", Ui.Field<TabPage>(w[0], "tabRoomChat").Text);
@@ -226,7 +235,7 @@ namespace VelveMex.LorraNor.Tests
 				ConnectBoth(w, "eve", "fay");
 				Assert.Equal("Libero", UserRow(w[0], "usersOnlineList", "fay").Cells[0].ToolTipText);
 				Item(w[1], "occupatoToolStripMenuItem").PerformClick();
-				Until(() => UserRow(w[0], "usersOnlineList", "fay").Cells[0].Image == null);
+				Until(() => UserRow(w[0], "usersOnlineList", "fay").Cells[0].ToolTipText == "Occupato");
 				Item(w[1], "inLineaToolStripMenuItem").PerformClick();
 				Until(() => UserRow(w[0], "usersOnlineList", "fay").Cells[0].ToolTipText == "Libero");
 			});
@@ -282,7 +291,7 @@ namespace VelveMex.LorraNor.Tests
 				Assert.Equal(room.ToString(), (string)GameServerGets(AppProtocol.CreateTable).Attribute("room"));
 				GameServerSends(AppProtocol.Table, Guid.Empty, room, tableXml("ian", ""));
 				TablesListView joeTables = Ui.Field<TablesListView>(w[1], "tablesListView");
-				Until(() => joeTables.GetPlayer(table, TablePosition.North) == "ian");
+				Until(() => Seat(w[1], table, 0) == "ian");
 				Until(() => !Item(w[0], "creaUnaPartitaDueGiocatoriToolStripMenuItem").Enabled);
 				Assert.True(Item(w[1], "creaUnaPartitaDueGiocatoriToolStripMenuItem").Enabled);
 
@@ -291,7 +300,7 @@ namespace VelveMex.LorraNor.Tests
 				XElement sit = GameServerGets(AppProtocol.Sit);
 				Assert.Equal(new[] { table.ToString(), "e" }, new[] { (string)sit.Attribute("table"), (string)sit.Attribute("seat") });
 				GameServerSends(AppProtocol.Table, Guid.Empty, room, tableXml("ian", "joe"));
-				Until(() => Ui.Field<TablesListView>(w[0], "tablesListView").GetPlayer(table, TablePosition.East) == "joe");
+				Until(() => Seat(w[0], table, 1) == "joe");
 				Until(() => !Item(w[1], "giocaComeNordToolStripMenuItem1").Enabled);
 
 				w[0].EnterRoom(other);

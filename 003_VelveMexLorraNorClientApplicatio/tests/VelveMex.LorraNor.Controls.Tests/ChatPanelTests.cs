@@ -3,6 +3,7 @@ using System.IO;
 using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
+using Microsoft.Win32;
 using Xunit;
 
 namespace VelveMex.LorraNor.ClientApplication.Controls.Tests
@@ -125,6 +126,30 @@ namespace VelveMex.LorraNor.ClientApplication.Controls.Tests
 			}
 			finally
 			{
+				File.Delete(file);
+			}
+		}
+
+		[Fact]
+		public void WithEmoticonsOffTheCodeStaysTextAndALinkStillShows()
+		{
+			const string key = "Software\\LorraNor.it\\LorraNor\\General\\Emoticons";
+			object saved = Registry.CurrentUser.GetValue(key);
+			ChatPanel chat = new ChatPanel();
+			string file = Path.GetTempFileName();
+			try
+			{
+				Registry.CurrentUser.SetValue(key, false);
+				chat.AppendUserMessage("bob", "ciao <emo id=\":)\" /> vedi <link url=\"www.example.org\" /> ok");
+				chat.SaveConversation(file);
+				string html = File.ReadAllText(file);
+				Assert.Contains("ciao :) vedi", html);
+				Assert.Contains("href=\"http://www.example.org\"", html);
+				Assert.DoesNotContain(".png", html);
+			}
+			finally
+			{
+				if (saved == null) Registry.CurrentUser.DeleteValue(key, false); else Registry.CurrentUser.SetValue(key, saved);
 				File.Delete(file);
 			}
 		}

@@ -44,7 +44,10 @@ namespace VelveMex.LorraNor.ClientApplication.Controls.Tests
 			Assert.Equal("MI", RowOf(users, zoe).Cells[6].Text);
 			users.AddPlayer(zoe, "zoe", 7, 0, 0, 2f, UserSex.Female, "RM", UserStatus.Busy);
 			Assert.Equal(2, model.Rows.Count);
-			Assert.Null(RowOf(users, zoe).Cells[0].Image);
+			Assert.Equal("Occupato", RowOf(users, zoe).Cells[0].ToolTipText);
+			Assert.NotNull(RowOf(users, zoe).Cells[0].Image);
+			users.UpdatePlayerStatus(zoe, UserStatus.OnLunch);
+			Assert.Equal("A pranzo", RowOf(users, zoe).Cells[0].ToolTipText);
 
 			users.RemovePlayer(ada);
 			Assert.Null(RowOf(users, ada));
@@ -109,14 +112,12 @@ namespace VelveMex.LorraNor.ClientApplication.Controls.Tests
 			using (Form f = Ui.Host(channels))
 			{
 				Guid lobby = Guid.NewGuid(), beta = Guid.NewGuid();
-				channels.AddChannel(beta, "Beta", 3);
+				channels.AddChannel(beta, "Gamma");
 				channels.AddChannel(lobby, "Alfa");
-				channels.AddChannel(beta, "Beta", 5);
-				channels.UpdateChannel(lobby, 2);
+				channels.AddChannel(beta, "Beta");
 				TableModel model = Ui.Field<TableModel>(channels, "tblModelChannels");
 				Assert.Equal(2, model.Rows.Count);
-				Assert.Equal(5, model.Rows[1].Cells[1].Data);
-				Assert.Equal(2, model.Rows[0].Cells[1].Data);
+				Assert.Equal("Beta", model.Rows[1].Cells[0].Text);
 				ChannelsListEventArgs entered = null;
 				channels.EnterChannelClick += delegate(object s, ChannelsListEventArgs e) { entered = e; };
 
@@ -143,26 +144,15 @@ namespace VelveMex.LorraNor.ClientApplication.Controls.Tests
 				Guid t1 = Guid.NewGuid(), t2 = Guid.NewGuid();
 				tables.AddTable(t2, "Tavolo 2", "ada", null, "", "bob");
 				tables.AddTable(t1, "Tavolo 1", null, null, null, null);
-				tables.SetPlayer(t1, TablePosition.East, "carl");
-				tables.SetPlayer(t2, TablePosition.West, null);
-				Assert.Equal("carl", tables.GetPlayer(t1, TablePosition.East));
-				Assert.Equal("ada", tables.GetPlayer(t2, TablePosition.North));
-				Assert.Equal("", tables.GetPlayer(t2, TablePosition.West));
-				Assert.Null(tables.GetPlayer(Guid.NewGuid(), TablePosition.South));
+				tables.AddTable(t1, "Tavolo 1", null, "carl", null, null);
 				Row first = Ui.Field<TableModel>(tables, "tblModelTables").Rows[0];
 				Assert.Equal(new[] { "Tavolo 1", "", "carl", "", "" }, new[] { first.Cells[0].Text, first.Cells[1].Text, first.Cells[2].Text, first.Cells[3].Text, first.Cells[4].Text });
+				Assert.Equal("Posto libero", first.Cells[1].ToolTipText);
 
-				TablesListEventArgs selected = null, doubled = null;
-				tables.SelectedTableChanged += delegate(object s, TablesListEventArgs e) { selected = e; };
-				tables.TableDoubleClick += delegate(object s, TablesListEventArgs e) { doubled = e; };
-				ClickRow(tables, "tblTables", 1, 2);
-				Assert.Equal(t2, selected.TableId);
-				Assert.Equal("Tavolo 2", doubled.TableName);
+				ClickRow(tables, "tblTables", 1, 1);
 				Assert.Equal(t2, tables.SelectedTableId);
-
-				tables.RemoveTable(t2);
-				Assert.Equal(Guid.Empty, selected.TableId);
-				Assert.Null(tables.SelectedTableName);
+				tables.Clear();
+				Assert.Equal(Guid.Empty, tables.SelectedTableId);
 			}
 		}
 	}
