@@ -37,7 +37,7 @@ Public Class AccessConnection
             Dim PercPath As String = Replace(Replace(UCase(System.Reflection.Assembly.GetAssembly(System.Type.GetType(ToString())).CodeBase), UCase("File:///"), ""), "/", "\")
             ' nome del file eseguibile
             PercPath = Replace(PercPath, System.IO.Path.GetFileName(PercPath), "")
-            PercPath = PercPath.Replace("BIN\", "").Replace("BIN", "")
+            If PercPath.EndsWith("\BIN\") Then PercPath = PercPath.Substring(0, PercPath.Length - 4)
             'peso dentro adesso path della procedura
             DBPath = PercPath & DBPath.Replace("/", "\")
         End If
@@ -67,9 +67,12 @@ Public Class AccessConnection
         cmdData.CommandText = StrSQL
         cmdData.CommandTimeout = 0
         da.SelectCommand = cmdData
-        da.Fill(ds)
-        GetDS = ds
-        cmdData.Connection.Close()
+        Try
+            da.Fill(ds)
+            GetDS = ds
+        Finally
+            cmdData.Connection.Close()
+        End Try
     End Function
     Public Function ExecuteSQL(ByVal StrSQL As String, Optional ByVal GetNumericValue As Boolean = False) As Integer
 
@@ -83,6 +86,7 @@ Public Class AccessConnection
             If GetNumericValue = False Then ExecuteSQL = 0
         Catch ex As Exception
             ExecuteSQL = CInt(IIf(Err.Number > 0, -1 * Err.Number, Err.Number))
+            If cmdData.Connection IsNot Nothing Then cmdData.Connection.Close()
         End Try
     End Function
     Public Function ExecuteScalar(ByVal StrSQL As String) As Integer
@@ -96,6 +100,7 @@ Public Class AccessConnection
             cmdData.Connection.Close()
         Catch ex As Exception
             ExecuteScalar = CInt(IIf(Err.Number > 0, Err.Number * -1, Err.Number))
+            If cmdData.Connection IsNot Nothing Then cmdData.Connection.Close()
         End Try
     End Function
 
@@ -112,11 +117,12 @@ Public Class AccessConnection
             InsertSQL = cmdData.ExecuteNonQuery()
             cmdData.Connection.Close()
 
-            StrWork = "Select dmax('" & IDName & "','" & TableName & "')"
+            StrWork = "Select max(" & IDName & ") from " & TableName
             InsertSQL = ExecuteScalar(StrWork)
 
         Catch ex As Exception
             InsertSQL = CInt(IIf(Err.Number > 0, -1 * Err.Number, Err.Number))
+            If cmdData.Connection IsNot Nothing Then cmdData.Connection.Close()
         End Try
     End Function
     Public Function InsertDS(ByVal ds As DataSet, ByVal TableName As String, ByVal FieldsZero As String) As Long
@@ -135,6 +141,8 @@ Public Class AccessConnection
 
         Catch ex As Exception
             InsertDS = Err.Number
+        Finally
+            If cmdData.Connection IsNot Nothing Then cmdData.Connection.Close()
         End Try
     End Function
 End Class

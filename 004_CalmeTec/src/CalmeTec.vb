@@ -229,7 +229,7 @@ Public Class cRegStg
         Dim RegValue() As String
 
 
-        clReg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SoftWare").OpenSubKey(Company).OpenSubKey(Product)
+        clReg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SoftWare\" & Company & "\" & Product)
         RegValue = clReg.GetValueNames
 
         For i = 0 To RegValue.Length - 1
@@ -237,6 +237,7 @@ Public Class cRegStg
             ' always strings.
             RegKey.Add(clReg.GetValue(RegValue(i), ""), RegValue(i))
         Next
+        clReg.Close()
 
         GetAllRegKey = RegKey
     End Function
@@ -246,9 +247,10 @@ Public Class cRegStg
         Dim clReg As Microsoft.Win32.RegistryKey
 
         If SubKey <> "" Then percorso = percorso & "\" & SubKey
-        clReg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SoftWare").OpenSubKey(Company).OpenSubKey(percorso)
+        clReg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SoftWare\" & Company & "\" & percorso)
         ' A missing value yields "". Non-string data is converted to String.
         GetRegKey = clReg.GetValue(KeyName, "")
+        clReg.Close()
     End Function
 
     Public Sub SetRegKey(ByVal Company As String, ByVal Product As String, ByVal SubKey As String, ByVal KeyName As String, ByVal KeyValue As String)
@@ -258,11 +260,12 @@ Public Class cRegStg
         Dim clReg As Microsoft.Win32.RegistryKey
 
         If SubKey <> "" Then percorso = percorso & "\" & SubKey
-        ' Every level is opened writable, which under HKEY_LOCAL_MACHINE needs administrative
+        ' The key is opened writable, which under HKEY_LOCAL_MACHINE needs administrative
         ' rights. Keys are not created, so the full path must already exist.
-        clReg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SoftWare", True).OpenSubKey(Company, True).OpenSubKey(percorso, True)
+        clReg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SoftWare\" & Company & "\" & percorso, True)
         ' A String value is stored as REG_SZ.
         clReg.SetValue(KeyName, KeyValue)
+        clReg.Close()
     End Sub
 End Class
 
@@ -458,7 +461,7 @@ Public Class Mail
     End Property
 
 
-    Private m_EmailBody As String
+    Private m_EmailBody As String = ""
     Public Property EmailBody() As String
         Get
             Return m_EmailBody
@@ -526,7 +529,7 @@ Public Class Mail
         'Alternate for plain-text clients.
         Dim htmlView As System.Net.Mail.AlternateView = _
         System.Net.Mail.AlternateView.CreateAlternateViewFromString( _
-        "LorraNor", Nothing, "text/plain")
+        EmailBody, Nothing, "text/plain")
         htmlView.TransferEncoding = System.Net.Mime.TransferEncoding.QuotedPrintable
         ' The plain-text view goes first and the HTML view last, because clients show the last
         ' multipart/alternative part they can render.
@@ -585,9 +588,11 @@ Public Class Mail
         End If
 
         ' Blocks until sent. Failures surface as exceptions, not as the return value.
-        clSmtp.Send(clMailMessage)
-
-        clMailMessage.Dispose()
+        Try
+            clSmtp.Send(clMailMessage)
+        Finally
+            clMailMessage.Dispose()
+        End Try
     End Function
 
 

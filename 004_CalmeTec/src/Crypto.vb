@@ -141,11 +141,15 @@ Public Class Crypto
         ' plaintext is never longer than ciphertext.
         Dim plainTextBytes As Byte() = New Byte(cipherTextBytes.Length) {}
 
-        ' Start decrypting.
-        Dim decryptedByteCount As Integer = _
-       cryptoStream.Read(plainTextBytes, _
-                         0, _
-                         plainTextBytes.Length)
+        ' Start decrypting. A Read may return fewer bytes than asked, so read until the stream ends.
+        Dim decryptedByteCount As Integer = 0
+        Dim readByteCount As Integer
+        Do
+            readByteCount = cryptoStream.Read(plainTextBytes, _
+                         decryptedByteCount, _
+                         plainTextBytes.Length - decryptedByteCount)
+            decryptedByteCount += readByteCount
+        Loop Until readByteCount = 0
 
         ' Close both streams.
         memoryStream.Close()

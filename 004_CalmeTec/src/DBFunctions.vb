@@ -73,7 +73,7 @@ Public Class DBFunctions
 
         Ritorno = CInt(DateDiff(DateInterval.Year, CDate(DataNascita), Now()))
         Try
-            If CDate(DataNascita.Substring(0, 6) & Now().Year) > CDate(Now().ToShortDateString) Then
+            If CDate(DataNascita).Date.AddYears(Ritorno) > CDate(Now().ToShortDateString) Then
                 Ritorno = Ritorno - 1
             End If
         Catch ex As Exception
@@ -93,7 +93,7 @@ Public Class DBFunctions
 
             If Not IsDate(DataString) Then
                 DataString = ""
-                Return Ris
+                Return DataString
             End If
 
             If Not DataString.Contains("-") Then

@@ -147,10 +147,10 @@ Public Class FrmDef
                 ' The three standard Windows logs are never cleared from here.
                 If clEvent.Log = "Application" Or clEvent.Log = "Security" Or clEvent.Log = "System" Then
                     MsgBox("Impossibile cancellare il log di sistema.", MsgBoxStyle.Information, "Errore pulitura")
-                    Exit Sub
+                Else
+                    clEvent.ClearLog()
+                    MsgBox("Pulitura Log :" & clEvent.Log & " effettuata con successo.", MsgBoxStyle.Information, "Operazione riuscita")
                 End If
-                clEvent.ClearLog()
-                MsgBox("Pulitura Log :" & clEvent.Log & " effettuata con successo.", MsgBoxStyle.Information, "Operazione riuscita")
         End Select
 
 

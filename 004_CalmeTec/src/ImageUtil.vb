@@ -63,14 +63,16 @@ Public Class ImageUtil
     JPGEncoderParams = New EncoderParameters(1)
 
     JPGEncoderParams.Param(0) = New EncoderParameter(Encoder.Quality, JPEG_QUALITY)
-    imgDestination.Save(resizedFilename, JGPImageCodeInfo, JPGEncoderParams)
-
-    fillBrush.Dispose()
-    graph.Dispose()
-    ' The source file stays locked by GDI+ until this Dispose, so resizedFilename must not be the
-    ' same file as filename.
-    imgSource.Dispose()
-    imgDestination.Dispose()
+    Try
+      imgDestination.Save(resizedFilename, JGPImageCodeInfo, JPGEncoderParams)
+    Finally
+      fillBrush.Dispose()
+      graph.Dispose()
+      ' The source file stays locked by GDI+ until this Dispose, so resizedFilename must not be the
+      ' same file as filename.
+      imgSource.Dispose()
+      imgDestination.Dispose()
+    End Try
   End Sub
 
   ''' <summary>
@@ -86,6 +88,7 @@ Public Class ImageUtil
       height = bin.Height
       width = bin.Width
       bin.Save(outstream, format)
+      bin.Dispose()
       Return outstream
     End If
     ' Only pictures larger than the limits are reduced. The scale follows the longer side, as in
@@ -101,6 +104,8 @@ Public Class ImageUtil
     End If
     ' After Save the stream position is at its end, so readers must seek to 0 first.
     bout.Save(outstream, format)
+    bout.Dispose()
+    bin.Dispose()
     Return outstream
   End Function
 #End Region
@@ -192,6 +197,7 @@ Public Class ImageUtil
       maskImage = New Bitmap(maskPath)
       targetImage = New Bitmap(targetFile)
     Catch ex As Exception
+      If maskImage IsNot Nothing Then maskImage.Dispose()
       Exit Sub
     End Try
 

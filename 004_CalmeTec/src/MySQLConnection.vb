@@ -145,7 +145,12 @@ Public Class MySQLConnection
         cmd.Connection = GetConn()
         cmd.CommandText = StrSQL
         da.SelectCommand = cmd
-        da.Fill(dsDS)
+        Try
+            da.Fill(dsDS)
+        Catch
+            cmd.Connection.Close()
+            Throw
+        End Try
 
         GetDS = dsDS
 
@@ -187,6 +192,7 @@ Public Class MySQLConnection
             End Try
         Catch ex As Exception
             ExecuteString = ""
+            cmd.Connection.Close()
         End Try
 
         dsDS = Nothing
@@ -211,6 +217,7 @@ Public Class MySQLConnection
             End Try
         Catch ex As Exception
             ExecuteSQL = IIf(Err.Number > 0, -1 * Err.Number, Err.Number)
+            If cmd.Connection IsNot Nothing Then cmd.Connection.Close()
         End Try
     End Function
     Public Function ExecuteScalar(ByVal StrSQL As String) As Integer
@@ -229,6 +236,7 @@ Public Class MySQLConnection
             End Try
         Catch ex As Exception
             ExecuteScalar = IIf(Err.Number > 0, Err.Number * -1, Err.Number)
+            If cmd.Connection IsNot Nothing Then cmd.Connection.Close()
         End Try
     End Function
     ''' <summary>
@@ -264,6 +272,7 @@ Public Class MySQLConnection
             End Try
         Catch ex As Exception
             newInsert = Err.Number
+            If cmd.Connection IsNot Nothing Then cmd.Connection.Close()
         End Try
         InsertDS = newInsert
     End Function
@@ -288,6 +297,7 @@ Public Class MySQLConnection
         Catch ex As Exception
             InsertSQL = IIf(Err.Number > 0, -1 * Err.Number, Err.Number)
             clLog.WriteLog("SqlServerConnection.InsertSQL", "", ex.Message & vbCrLf & StrSQL & vbCrLf)
+            If cmd.Connection IsNot Nothing Then cmd.Connection.Close()
         End Try
     End Function
 

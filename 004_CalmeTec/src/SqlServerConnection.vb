@@ -204,8 +204,8 @@ Public Class SqlServerConnection
         Dim da As New SqlDataAdapter
 
 
-        ' Each call opens a new connection, replaces the shared Conn with it, and leaves it open
-        ' for GetDS to reuse.
+        ' Each call opens a new connection, which also replaces the shared Conn, and closes it
+        ' after the read.
         cmd.Connection = GetConn()
         cmd.CommandText = StrSQL
         da.SelectCommand = cmd
@@ -220,6 +220,7 @@ Public Class SqlServerConnection
         Catch ex As Exception
             ExecuteString = ""
         End Try
+        cmd.Connection.Close()
 
         dsDS = Nothing
     End Function
@@ -237,6 +238,7 @@ Public Class SqlServerConnection
             ExecuteSQL = 0
         Catch ex As Exception
             ExecuteSQL = IIf(Err.Number > 0, -1 * Err.Number, Err.Number)
+            If cmd.Connection IsNot Nothing Then cmd.Connection.Close()
         End Try
     End Function
     Public Function ExecuteScalar(ByVal StrSQL As String) As Integer
@@ -248,6 +250,7 @@ Public Class SqlServerConnection
             cmd.Connection.Close()
         Catch ex As Exception
             ExecuteScalar = IIf(Err.Number > 0, Err.Number * -1, Err.Number)
+            If cmd.Connection IsNot Nothing Then cmd.Connection.Close()
         End Try
     End Function
     Public Function InsertDS(ByVal ds As DataSet, ByVal TableName As String, ByVal FieldsZero As String) As Long
@@ -268,6 +271,8 @@ Public Class SqlServerConnection
             da.Update(ds, TableName)
         Catch ex As Exception
             newInsert = Err.Number
+        Finally
+            If cmd.Connection IsNot Nothing Then cmd.Connection.Close()
         End Try
         ' Returns 0 on success and the positive Err.Number on failure.
         InsertDS = newInsert
@@ -292,6 +297,7 @@ Public Class SqlServerConnection
             ' Err.Number 5 gives -5.
             InsertSQL = IIf(Err.Number > 0, -1 * Err.Number, Err.Number)
             clLog.WriteLog("SqlServerConnection.InsertSQL", "", ex.Message & vbCrLf & StrSQL & vbCrLf)
+            If cmd.Connection IsNot Nothing Then cmd.Connection.Close()
         End Try
     End Function
 

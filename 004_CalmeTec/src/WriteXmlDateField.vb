@@ -28,6 +28,8 @@ Public Class WriteXMLDateField
         ' checked.
         If 0 = String.Compare(m_watchElement, localName) Then
             onWatch = True
+        Else
+            onWatch = False
         End If
     End Sub
     ' Write the content after element 

@@ -2,8 +2,9 @@ Public Class cEventManager
 
 
     ''' <summary>
-    ''' With no owner the form opens modally. With an MDI container owner it opens as a maximized
-    ''' child, and its File menu is merged into the first item of the owner's main menu.
+    ''' With no owner, or an owner that is not an MDI container, the form opens modally. With an MDI
+    ''' container owner it opens as a maximized child, and its File menu is merged into the first
+    ''' item of the owner's main menu.
     ''' </summary>
     Public Shared Sub Main(Optional ByVal OwnerForm As Form = Nothing)
 
@@ -14,6 +15,7 @@ Public Class cEventManager
 
             ' ShowDialog does not return until the form is closed.
             FrmEvent.ShowDialog()
+            FrmEvent.Dispose()
         Else
             'Se OwnerForm è un MdiParent
             If OwnerForm.IsMdiContainer Then
@@ -38,6 +40,9 @@ Public Class cEventManager
                 ' Show returns at once, and the form stays open as an MDI child.
                 FrmEvent.Show()
 
+            Else
+                FrmEvent.ShowDialog(OwnerForm)
+                FrmEvent.Dispose()
             End If
 
 

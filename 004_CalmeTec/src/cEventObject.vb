@@ -177,7 +177,9 @@ Public Class cEventObject
 
         oEventSource.MachineName = MachineName
         EventLog.CreateEventSource(oEventSource)
-        EventLog.WriteEntry(SourceName, "Creazione Log", EventLogEntryType.Information)
+        oEventLog.MachineName = MachineName
+        oEventLog.Source = SourceName
+        oEventLog.WriteEntry("Creazione Log", EventLogEntryType.Information)
 
     End Sub
 
@@ -204,6 +206,7 @@ Public Class cEventObject
         Dim strApp As String
 
         oEventLog.Log = Log
+        oEventLog.MachineName = MachineName
 
         strApp = ""
         lst.Items.Clear()
@@ -211,12 +214,12 @@ Public Class cEventObject
         For Each oEntry In oEventLog.Entries
 
             ' strApp holds the last source seen, so runs of entries from the same source skip the
-            ' SourceExists lookup. FindString keeps runs that are not next to each other from
+            ' SourceExists lookup. FindStringExact keeps runs that are not next to each other from
             ' adding the same source twice.
-            If UCase(strApp) <> UCase(oEntry.Source) AndAlso EventLog.SourceExists(oEntry.Source) Then
+            If UCase(strApp) <> UCase(oEntry.Source) AndAlso EventLog.SourceExists(oEntry.Source, MachineName) Then
 
                 strApp = oEntry.Source
-                If lst.FindString(strApp) < 0 Then lst.Items.Add(strApp)
+                If lst.FindStringExact(strApp) < 0 Then lst.Items.Add(strApp)
 
             End If
 
@@ -251,12 +254,15 @@ Public Class cEventObject
         oMainEventLog.Log = Log
         oMainEventLog.MachineName = MachineName
 
-        For Each oEntry In oMainEventLog.Entries
-            If UCase(oEntry.Source) = UCase(SourceName) Or EntireLog Then
-                oOutputLog.WriteLine(GetEntryInfo(oEntry))
-            End If
-        Next
-        oOutputLog.Close()
+        Try
+            For Each oEntry In oMainEventLog.Entries
+                If UCase(oEntry.Source) = UCase(SourceName) Or EntireLog Then
+                    oOutputLog.WriteLine(GetEntryInfo(oEntry))
+                End If
+            Next
+        Finally
+            oOutputLog.Close()
+        End Try
         oMainEventLog.Dispose()
         If oEntry IsNot Nothing Then oEntry.Dispose()
 
@@ -332,13 +338,15 @@ Public Class cEventObject
         Dim oEntry As DirectoryEntry = New DirectoryEntry("LDAP://" + NetWorkName)
         Dim oSrch As DirectorySearcher = New DirectorySearcher(oEntry)
         Dim oResults As SearchResult
+        Dim oFound As SearchResultCollection = Nothing
         Dim colMachines As New Collection
 
         oSrch.Filter = "(objectClass=computer)"
 
         Try
 
-            For Each oResults In oSrch.FindAll()
+            oFound = oSrch.FindAll()
+            For Each oResults In oFound
 
                 ' Name returns text like "CN=PC01", and the prefix is stripped to leave "PC01".
                 colMachines.Add(oResults.GetDirectoryEntry().Name().ToString().Replace("CN=", ""))
@@ -349,6 +357,9 @@ Public Class cEventObject
             colMachines.Add(Environment.MachineName)
 
         End Try
+        If oFound IsNot Nothing Then oFound.Dispose()
+        oSrch.Dispose()
+        oEntry.Dispose()
 
 
         Return colMachines

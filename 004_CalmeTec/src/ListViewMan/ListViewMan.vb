@@ -88,7 +88,7 @@ Namespace ListViewMan
       Dim cx As String = ""
       Dim cy As String = ""
       Try
-        If IsDate(CType(x, ListViewItem).SubItems(col).Text) Then
+        If IsDate(CType(x, ListViewItem).SubItems(col).Text) And IsDate(CType(y, ListViewItem).SubItems(col).Text) Then
           ' Dates are taken as dd/MM/yyyy text and rearranged to yyyyMMdd so that string order is
           ' chronological. For example, "05/03/2021" becomes "20210305".
           cx = Right(CType(x, ListViewItem).SubItems(col).Text, 4) & Mid(CType(x, ListViewItem).SubItems(col).Text, 4, 2) & Left(CType(x, ListViewItem).SubItems(col).Text, 2)
@@ -104,6 +104,7 @@ Namespace ListViewMan
         End If
       Catch ex As Exception
       End Try
+      If cx = cy Then Return 0
       If M_ASC = True Then
         If cx > cy Then
           Compare = 1

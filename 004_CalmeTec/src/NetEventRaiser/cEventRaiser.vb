@@ -121,6 +121,7 @@ Public Class cEventRaiser
             .WriteEntry(MessageString, TypeEvent)
 
         End With
+        oEventLog.Dispose()
 
 
     End Sub

@@ -89,6 +89,7 @@ Public Class CoreTests
             Assert.Equal(30, DBFunctions.GetEta("01/01/" & y))
             If Today < New Date(Today.Year, 12, 31) Then Assert.Equal(29, DBFunctions.GetEta("31/12/" & y))
             Assert.Equal(0, DBFunctions.GetEta("ieri"))
+            Assert.Equal(29, DBFunctions.GetEta(Today.AddYears(-30).AddDays(1).ToString("yyyy-MM-dd")))
             Assert.Equal("1980-06-15 00:00:00", DBFunctions.FormatDataNuke("15/06/1980"))
             Assert.Equal("Marzo", DBFunctions.GetMonthsName(3))
             Assert.Equal("N.D.", DBFunctions.GetMonthsName(13))

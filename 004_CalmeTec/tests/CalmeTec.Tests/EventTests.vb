@@ -153,6 +153,16 @@ Public Class EventTests
     End Sub
 
     <Fact>
+    Sub C14_the_source_list_keeps_a_name_that_begins_another()
+        FreshLog()
+        Raise("ProvaLunga", "a", EventLogEntryType.Information)
+        Raise("Prova", "b", EventLogEntryType.Information)
+        Dim lst As New ListBox
+        Call New cEventObject With {.MachineName = Environment.MachineName, .Log = LogName}.PopolaLstSource(lst)
+        Assert.Equal({"Prova", "ProvaLunga"}, lst.Items.Cast(Of String)())
+    End Sub
+
+    <Fact>
     Sub C15_machine_names_fall_back_to_this_machine_without_a_directory()
         Dim clObj As New cEventObject With {.NetWorkName = ""}
         Assert.Contains(Environment.MachineName, clObj.GetMachineNames().Cast(Of String)())

@@ -45,6 +45,10 @@ Public Class ListImageTests
             Assert.Equal({"05/12/2020", "28/02/2021", "01/03/2021"}, Col(lv, 0))
             lv.ListViewItemSorter = New ListViewItemComparer(1, False)
             Assert.Equal({"1234", "42", "7"}, Col(lv, 1))
+            ' Equal values compare equal, in either order.
+            Dim same As ListViewItem = New ListViewItem({"01/03/2021", "42"})
+            Assert.Equal(0, New ListViewItemComparer(0, True).Compare(lv.Items(0), lv.Items(0)))
+            Assert.Equal(0, New ListViewItemComparer(1, False).Compare(same, lv.Items(1)))
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = old
         End Try
