@@ -391,29 +391,33 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 
 		public void SaveConversation(string fileName)
 		{
-			StreamWriter sw = new StreamWriter(fileName);
-			XsltArgumentList argList = new XsltArgumentList();
-			argList.AddParam("emoticonsFolder", string.Empty,
-				"http://www.cardgame.example/images/emoticons/");
-			this.transformer.Transform(this.document, argList, sw);
-			sw.Flush();
-			sw.Close();
+			using (StreamWriter sw = new StreamWriter(fileName))
+			{
+				XsltArgumentList argList = new XsltArgumentList();
+				argList.AddParam("emoticonsFolder", string.Empty,
+					"http://www.cardgame.example/images/emoticons/");
+				this.transformer.Transform(this.document, argList, sw);
+				sw.Flush();
+				sw.Close();
+			}
 		}
 
 		public void SaveConversation(string fileName, string header, bool excludeChat)
 		{
-			StreamWriter sw = new StreamWriter(fileName);
-			XsltArgumentList argList = new XsltArgumentList();
-			argList.AddParam("emoticonsFolder", string.Empty,
-				"http://www.cardgame.example/images/emoticons/");
-			argList.AddParam("header", string.Empty, header);
-			if (excludeChat)
+			using (StreamWriter sw = new StreamWriter(fileName))
 			{
-				argList.AddParam("excludeChat", string.Empty, "true");
+				XsltArgumentList argList = new XsltArgumentList();
+				argList.AddParam("emoticonsFolder", string.Empty,
+					"http://www.cardgame.example/images/emoticons/");
+				argList.AddParam("header", string.Empty, header);
+				if (excludeChat)
+				{
+					argList.AddParam("excludeChat", string.Empty, "true");
+				}
+				this.transformer.Transform(this.document, argList, sw);
+				sw.Flush();
+				sw.Close();
 			}
-			this.transformer.Transform(this.document, argList, sw);
-			sw.Flush();
-			sw.Close();
 		}
 		#endregion
 
@@ -666,7 +670,8 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 			{
 				string plainEmoticon = EmoticonsConversionTable[l, 0];
 				string replacingEmoticon = string.Format("<emo id=\"{0}\" />", EmoticonsConversionTable[l, 1]);
-				retVal = retVal.Replace(plainEmoticon, replacingEmoticon);
+				// Entità e tag già scritti (&lt;, <link url="..." />) restano come sono
+				retVal = Regex.Replace(retVal, Regex.Escape(plainEmoticon) + "|&\\w+;|<[^>]*>", m => m.Value == plainEmoticon ? replacingEmoticon : m.Value);
 			}
 
 			return retVal;
@@ -712,7 +717,7 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 		private string ParseForUrls(string originalMessage)
 		{
 			string retVal = originalMessage;
-			Regex reUrl = new Regex(@"(?<url>((\w+://)|(www\.))[^ ]+)", RegexOptions.Compiled | RegexOptions.IgnoreCase);
+			Regex reUrl = new Regex(@"(?<url>((\w+://)|(www\.))[^ ""]+)", RegexOptions.Compiled | RegexOptions.IgnoreCase);
 			retVal = reUrl.Replace(originalMessage, "<link url=\"${url}\" />");
 			return retVal;
 		}
@@ -752,6 +757,9 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 			if (disposing && (components != null))
 			{
 				components.Dispose();
+			}
+			if (disposing)
+			{
 				this.antiFloodTimer.Dispose();
 			}
 			base.Dispose(disposing);

@@ -73,6 +73,32 @@ namespace VelveMex.LorraNor.ClientApplication.Controls.Tests
 		}
 
 		[Fact]
+		public void ASentSignBeforeACodeOrAQuotedAddressReachesTheOtherChat()
+		{
+			ChatPanel chat = new ChatPanel(), other = new ChatPanel();
+			string file = Path.GetTempFileName();
+			using (Form f = Ui.Host(chat))
+			{
+				try
+				{
+					string sent = null;
+					chat.MessageSent += delegate(object s, ChatPanelEventArgs e) { sent = e.Message; };
+					RichTextBox box = Ui.Field<RichTextBox>(chat, "rtxtMessage");
+					box.Text = "io <) tu &) vedi \"www.example.org/:p\" ok";
+					Ui.Call(box, "OnKeyPress", new KeyPressEventArgs('\r'));
+					other.AppendUserMessage("bob", sent);
+					other.SaveConversation(file);
+					string html = File.ReadAllText(file);
+					Assert.Contains("io &lt;) tu &amp;) vedi \"<a target=\"_blank\" href=\"http://www.example.org/:p\">www.example.org/:p</a>\" ok", html);
+				}
+				finally
+				{
+					File.Delete(file);
+				}
+			}
+		}
+
+		[Fact]
 		public void MessagesGoThroughTheStylesheetIntoTheSavedConversation()
 		{
 			Assert.True(File.Exists(Path.Combine(Application.StartupPath, "Themes", "chat.xsl")));
