@@ -1,8 +1,4 @@
 using System;
-using IO = System.IO; 
-using VelveMex.CommunicationLayer; 
-using VelveMex.CommunicationLayer.Client; 
-using log4net;
 
 namespace VelveMex.CommunicationLayer
 {

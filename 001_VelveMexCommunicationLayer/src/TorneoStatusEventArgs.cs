@@ -1,7 +1,4 @@
 using System.ComponentModel;
-using System.Xml.Serialization;
-using VelveMex.CommunicationLayer;
-using log4net;
 
 namespace VelveMex.CommunicationLayer
 {
@@ -27,13 +24,6 @@ namespace VelveMex.CommunicationLayer
 		/// </summary>
 		public TorneoStatusEventArgs() : base(false)
 		{
-            // Repeats the field initializers, so a new instance always starts with an empty user,
-            // no start, status -1 and round 0 of tournament 0.
-            username = string.Empty;
-            start = false;
-            stato = -1;
-            torneoID = 0;
-            turnoID = 0;
 		}
 
 		public string Username { 

@@ -1,10 +1,4 @@
 using System;
-using IO = System.IO;
-using log4net;
-using VelveMex.CommunicationLayer.Client;
-using Microsoft.Win32;
-
-
 
 namespace VelveMex.CommunicationLayer.Server
 {
@@ -83,12 +77,11 @@ namespace VelveMex.CommunicationLayer.Server
 		
 		protected override void ProcessCommandMessage(IMessage message)
 		{
-			IMessage comandMessage = message;
-			IMessage analysisMessage = null;
+			IMessage responseMessage = null;
 			Guid userId = Guid.Empty;
 			string username = string.Empty;
 			string password = string.Empty;
-			int commandCode = comandMessage.Code;
+			int commandCode = message.Code;
 			Guid channelId = Guid.Empty;
 			string channelName = string.Empty;
 			bool done = false;
@@ -98,90 +91,90 @@ namespace VelveMex.CommunicationLayer.Server
 			{
 				case 50:
 				{
-					CommProtocolMessageInterpreter.ParseCommandMessageConnect(comandMessage, out userId, out username, out password);
-					Connect(userId, username, password, comandMessage);				
+					CommProtocolMessageInterpreter.ParseCommandMessageConnect(message, out userId, out username, out password);
+					Connect(userId, username, password, message);				
 					break;
 				}				
 				case 51:
 				{
-					CommProtocolMessageInterpreter.ParseCommandMessageDisconnect(comandMessage, out userId, out username, out done, out isAdmin);
-					Disconnect(userId, comandMessage);				
+					CommProtocolMessageInterpreter.ParseCommandMessageDisconnect(message, out userId, out username, out done, out isAdmin);
+					Disconnect(userId, message);				
 					break;
 				}
 				case 55:
 				{
-					CommProtocolMessageInterpreter.ParseCommandMessageCreateChannel(comandMessage, out channelName);
-					CreateChannel(channelName, comandMessage);				
+					CommProtocolMessageInterpreter.ParseCommandMessageCreateChannel(message, out channelName);
+					CreateChannel(channelName, message);				
 					break;
 				}				
 				case 56:
 				{
-					CommProtocolMessageInterpreter.ParseCommandMessageDestroyChannel(comandMessage, out channelId);
-					DestroyChannel(channelId, comandMessage);				
+					CommProtocolMessageInterpreter.ParseCommandMessageDestroyChannel(message, out channelId);
+					DestroyChannel(channelId, message);				
 					break;
 				}				
 				case 57:
 				{
-					CommProtocolMessageInterpreter.ParseCommandMessageGetChannels(comandMessage);
-					analysisMessage = messageFactory.CreateResponseMessageGetChannels(comandMessage, this.channels);
-					SendSystemMessage(analysisMessage);				
+					CommProtocolMessageInterpreter.ParseCommandMessageGetChannels(message);
+					responseMessage = messageFactory.CreateResponseMessageGetChannels(message, this.channels);
+					SendSystemMessage(responseMessage);				
 					break;
 				}
 				case 58:
 				{
-					CommProtocolMessageInterpreter.ParseCommandMessageGetChannelById(comandMessage, out channelId);
+					CommProtocolMessageInterpreter.ParseCommandMessageGetChannelById(message, out channelId);
 					IChannel requestedChannel = GetChannelById(channelId);
-					analysisMessage = messageFactory.CreateResponseMessageGetChannelById(comandMessage, requestedChannel);
-					SendSystemMessage(analysisMessage);
+					responseMessage = messageFactory.CreateResponseMessageGetChannelById(message, requestedChannel);
+					SendSystemMessage(responseMessage);
 					break;
 				}
 				case 52:
 				{
-					CommProtocolMessageInterpreter.ParseCommandMessageGetUsers(comandMessage);
-					analysisMessage = messageFactory.CreateResponseMessageGetUsers(comandMessage, this.Users);
-					SendSystemMessage(analysisMessage);		
+					CommProtocolMessageInterpreter.ParseCommandMessageGetUsers(message);
+					responseMessage = messageFactory.CreateResponseMessageGetUsers(message, this.Users);
+					SendSystemMessage(responseMessage);		
 					break;
 				}
 				case 53:
 				{
-					CommProtocolMessageInterpreter.ParseCommandMessageGetUserById(comandMessage, out userId);
+					CommProtocolMessageInterpreter.ParseCommandMessageGetUserById(message, out userId);
 					IUser requestedUser = GetUserById(userId);
-					analysisMessage = messageFactory.CreateResponseMessageGetUserById(comandMessage, requestedUser);
-					SendSystemMessage(analysisMessage);
+					responseMessage = messageFactory.CreateResponseMessageGetUserById(message, requestedUser);
+					SendSystemMessage(responseMessage);
 					break;
 				}
 				case 54:
 				{					
-					CommProtocolMessageInterpreter.ParseCommandMessageIsUserOnline(comandMessage, out userId);
+					CommProtocolMessageInterpreter.ParseCommandMessageIsUserOnline(message, out userId);
 					bool userOnline = IsUserConnected(userId);					
-					analysisMessage = messageFactory.CreateResponseMessageIsUserOnline(comandMessage, userOnline);
-					SendSystemMessage(analysisMessage);
+					responseMessage = messageFactory.CreateResponseMessageIsUserOnline(message, userOnline);
+					SendSystemMessage(responseMessage);
 					break;
 				}				
 				// Client asks for the match it lost while in progress; the server must respond.
 				case 69:
 				{
 					string username_in_command;
-					CommProtocolMessageInterpreter.ParseCommandMessageLeavedMatch(comandMessage, out username_in_command);
+					CommProtocolMessageInterpreter.ParseCommandMessageLeavedMatch(message, out username_in_command);
 					int lostPosition = 0;
 					Guid IDMatch=GetLeavedMatch(username_in_command, out lostPosition);
-					analysisMessage = messageFactory.CreateResponseMessageLeavedMatch(comandMessage, IDMatch, lostPosition);
-					SendSystemMessage(analysisMessage);
+					responseMessage = messageFactory.CreateResponseMessageLeavedMatch(message, IDMatch, lostPosition);
+					SendSystemMessage(responseMessage);
 					
 					break;
 				}
 				// Client asks for the tournament status and optionally starts it; the server must respond.
 				case 70:
 				{
-					bool st=false;
+					bool start=false;
 					int status =0,torneoID=0,IDTurno=0;
 					string metaDataTorneo="";
 					string username_in_command;
-					CommProtocolMessageInterpreter.ParseCommandMessageGetStatusTorneoAndStart(comandMessage, out username_in_command, out st,out torneoID);
+					CommProtocolMessageInterpreter.ParseCommandMessageGetStatusTorneoAndStart(message, out username_in_command, out start,out torneoID);
 		
-                    status=GetTorneoStatusAndStart(username_in_command, st, torneoID, out IDTurno, out metaDataTorneo);
-					analysisMessage = messageFactory.CreateResponseMessageGetStatusTorneoAndStart(comandMessage, status, torneoID, IDTurno, metaDataTorneo);
-                    SendSystemMessage(analysisMessage);
+                    status=GetTorneoStatusAndStart(username_in_command, start, torneoID, out IDTurno, out metaDataTorneo);
+					responseMessage = messageFactory.CreateResponseMessageGetStatusTorneoAndStart(message, status, torneoID, IDTurno, metaDataTorneo);
+                    SendSystemMessage(responseMessage);
 					
 					break;
 				}
@@ -190,7 +183,7 @@ namespace VelveMex.CommunicationLayer.Server
 				{
 					
 					//Handle some messages in the base.
-					base.ProcessCommandMessage(comandMessage);
+					base.ProcessCommandMessage(message);
 					
 					break;
 				}	
@@ -214,7 +207,7 @@ namespace VelveMex.CommunicationLayer.Server
 					
 					if(sourceMessage != null)
 					{
-						IMessage messageConnect = this.messageFactory.CreateResponseMessageConnect(sourceMessage, MessageTypes.Document, 200);
+						IMessage messageConnect = this.messageFactory.CreateResponseMessageConnect(sourceMessage, MessageTypes.Document, (int)CommProtocolStatusCodes.Ok);
 						
 						this.SendSystemMessage(messageConnect);						
 						
@@ -252,7 +245,7 @@ namespace VelveMex.CommunicationLayer.Server
 					{
 						if(sourceMessage != null)
 						{
-							IMessage messageConnect = this.messageFactory.CreateResponseMessageConnect(sourceMessage, MessageTypes.Error, 406);
+							IMessage messageConnect = this.messageFactory.CreateResponseMessageConnect(sourceMessage, MessageTypes.Error, (int)CommProtocolStatusCodes.OutTimeRange);
 						
 							this.SendSystemMessage(messageConnect);						
 							
@@ -263,7 +256,7 @@ namespace VelveMex.CommunicationLayer.Server
 					{
 						if(sourceMessage != null)
 						{
-							IMessage messageConnect = this.messageFactory.CreateResponseMessageConnect(sourceMessage, MessageTypes.Error, 400);
+							IMessage messageConnect = this.messageFactory.CreateResponseMessageConnect(sourceMessage, MessageTypes.Error, (int)CommProtocolStatusCodes.InvalidCredentials);
 						
 							this.SendSystemMessage(messageConnect);						
 							
@@ -277,7 +270,7 @@ namespace VelveMex.CommunicationLayer.Server
 			{
 				if(sourceMessage != null)
 				{
-					IMessage messageConnect = this.messageFactory.CreateResponseMessageConnect(sourceMessage, MessageTypes.Error, 401);
+					IMessage messageConnect = this.messageFactory.CreateResponseMessageConnect(sourceMessage, MessageTypes.Error, (int)CommProtocolStatusCodes.AlreadyConnected);
 					
 					this.SendSystemMessage(messageConnect);						
 					
@@ -326,7 +319,7 @@ namespace VelveMex.CommunicationLayer.Server
 			
 			if(sourceMessage != null)
 			{
-				IMessage messageDocument = this.messageFactory.CreateResponseMessageDestroyChannel(sourceMessage, MessageTypes.Document, 200);
+				IMessage messageDocument = this.messageFactory.CreateResponseMessageDestroyChannel(sourceMessage, MessageTypes.Document, (int)CommProtocolStatusCodes.Ok);
 
 				this.SendSystemMessage(messageDocument);					
 			}						
@@ -367,7 +360,7 @@ namespace VelveMex.CommunicationLayer.Server
 						{
 							IMessage messageReplyDisconnect = this.messageFactory.CreateResponseMessageDisconnect(sourceMessage, 
 								MessageTypes.Document, 
-								200);
+								(int)CommProtocolStatusCodes.Ok);
 
 							this.SendSystemMessage(messageReplyDisconnect);					
 						}
@@ -398,8 +391,7 @@ namespace VelveMex.CommunicationLayer.Server
 		
 		public override IChannel GetChannelById(Guid channelId)
 		{
-			IChannel requestedChannel = this.channels.GetChannelById(channelId);		
-			return requestedChannel;
+			return this.channels.GetChannelById(channelId);
 		}
 			
 		public override UserCollection GetUsers()
@@ -409,9 +401,7 @@ namespace VelveMex.CommunicationLayer.Server
 	
 		public override IUser GetUserById(Guid userId)
 		{
-			IUser requestedUser = UserDirectory.GetUserById(userId);
-			
-			return requestedUser;
+			return UserDirectory.GetUserById(userId);
 		}
 
 		public override Guid CreateChannel(string channelName)
@@ -426,9 +416,7 @@ namespace VelveMex.CommunicationLayer.Server
 
 		public override bool IsUserConnected(Guid userId)
 		{
-			bool userOnline = UserDirectory.ContainsUser(userId);
-			
-			return userOnline;
+			return UserDirectory.ContainsUser(userId);
 		}		
 				
 		/// <summary>
@@ -458,13 +446,11 @@ namespace VelveMex.CommunicationLayer.Server
 		/// </summary>
 		public Guid GetLeavedMatch(string Username, out int  LostPosition)
 		{			
-			Guid MatchGuid=Guid.Empty;
-			LeavedMatchEventArgs leaveGuidEventArgs = new LeavedMatchEventArgs();
-			leaveGuidEventArgs.Username=Username;
-			LeavedMatchEvent(leaveGuidEventArgs);
-			MatchGuid=leaveGuidEventArgs.MatchGuid;
-			LostPosition=leaveGuidEventArgs.Position;
-			return MatchGuid;
+			LeavedMatchEventArgs leavedMatchEventArgs = new LeavedMatchEventArgs();
+			leavedMatchEventArgs.Username=Username;
+			LeavedMatchEvent(leavedMatchEventArgs);
+			LostPosition=leavedMatchEventArgs.Position;
+			return leavedMatchEventArgs.MatchGuid;
 		}
 
 		/// <summary>
@@ -472,17 +458,14 @@ namespace VelveMex.CommunicationLayer.Server
 		/// </summary>
 		public int GetTorneoStatusAndStart(string Username, bool start, int torneoID, out int turnoID, out string metadata)
 		{			
-			int stato=-1;
 			TorneoStatusEventArgs torneoStatusEventArgs = new TorneoStatusEventArgs();
 			torneoStatusEventArgs.Username=Username;
 			torneoStatusEventArgs.Start=start;
 			torneoStatusEventArgs.TorneoID=torneoID;
 			GetTorneoStatusAndStartEvent(torneoStatusEventArgs);
-			stato=torneoStatusEventArgs.Stato;
-			torneoID=torneoStatusEventArgs.TorneoID;
 			turnoID=torneoStatusEventArgs.TurnoID;
 			metadata=torneoStatusEventArgs.Metadata;		
-			return stato;
+			return torneoStatusEventArgs.Stato;
 		}
 		/// <summary>
 		/// Raises the GetTorneoStatus event.
