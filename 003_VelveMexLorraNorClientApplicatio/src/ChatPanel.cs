@@ -10,7 +10,6 @@ using System.Xml.XPath;
 using System.ComponentModel;
 using System.Text.RegularExpressions;
 using log4net;
-using log4net.Config;
 using Microsoft.Win32;
 
 #endregion
@@ -451,8 +450,7 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 			{
 				if (this.canSendMessage)
 				{
-					string message;
-					message = message = this.ParseForEmoticons(originalMessage);
+					string message = this.ParseForEmoticons(originalMessage);
 					ChatPanelEventArgs ev = new ChatPanelEventArgs(message);
 					this.OnMessageSent(ev);
 					this.rtxtMessage.Text = string.Empty;
@@ -511,9 +509,7 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 			retVal = retVal.Replace(")", @"\)");
 			retVal = retVal.Replace("-", @"\-");
 
-			string trimmedRetVal = retVal.Substring(1);
-			retVal = trimmedRetVal;
-			return retVal;
+			return retVal.Substring(1);
 
 		}
 
@@ -716,10 +712,8 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 
 		private string ParseForUrls(string originalMessage)
 		{
-			string retVal = originalMessage;
 			Regex reUrl = new Regex(@"(?<url>((\w+://)|(www\.))[^ ""]+)", RegexOptions.Compiled | RegexOptions.IgnoreCase);
-			retVal = reUrl.Replace(originalMessage, "<link url=\"${url}\" />");
-			return retVal;
+			return reUrl.Replace(originalMessage, "<link url=\"${url}\" />");
 		}
 
 		#endregion

@@ -444,60 +444,60 @@ namespace VelveMex.LorraNor.ClientApplication.Controls
 					row.Tag = userId;
 					row.Alignment = XPTable.Models.RowAlignment.Center;
 
-					XPTable.Models.Cell cell01 = new XPTable.Models.Cell();
-					XPTable.Models.Cell cell08 = new XPTable.Models.Cell();
+					XPTable.Models.Cell statusCell = new XPTable.Models.Cell();
+					XPTable.Models.Cell sexCell = new XPTable.Models.Cell();
 
 					string tooltipTextStatus = string.Empty;
 					string tooltipTextFidelity = string.Empty;
 
 					Image img = GetStatusImage(status, out tooltipTextStatus);
 
-					cell01.Image = img;										
-					cell01.ImageSizeMode = XPTable.Models.ImageSizeMode.Normal;
-					cell01.ToolTipText = tooltipTextStatus;
+					statusCell.Image = img;										
+					statusCell.ImageSizeMode = XPTable.Models.ImageSizeMode.Normal;
+					statusCell.ToolTipText = tooltipTextStatus;
 					// The user key is kept in the status cell's Tag. SelectedUserKey,
 					// UpdatePlayerInfo and the menu handlers all read or write it here.
-					cell01.Tag = userKey;
+					statusCell.Tag = userKey;
 
-					XPTable.Models.Cell cell05 = new XPTable.Models.Cell();
-					cell05.Text = province;
-					cell05.ToolTipText = province;
+					XPTable.Models.Cell provinceCell = new XPTable.Models.Cell();
+					provinceCell.Text = province;
+					provinceCell.ToolTipText = province;
 
-					XPTable.Models.Cell cell09 = new XPTable.Models.Cell();
+					XPTable.Models.Cell fidelityCell = new XPTable.Models.Cell();
 
 					Image fidelityImage = GetFidelityIndexImage(fidelityIndex, out tooltipTextFidelity);
 
-					cell09.Image = fidelityImage;
-					cell09.ImageSizeMode = XPTable.Models.ImageSizeMode.Normal;
-					cell09.ToolTipText = tooltipTextFidelity;
-					cell09.Data = fidelityIndex;
-					cell09.Text = tooltipTextFidelity;
+					fidelityCell.Image = fidelityImage;
+					fidelityCell.ImageSizeMode = XPTable.Models.ImageSizeMode.Normal;
+					fidelityCell.ToolTipText = tooltipTextFidelity;
+					fidelityCell.Data = fidelityIndex;
+					fidelityCell.Text = tooltipTextFidelity;
 
 					// Cells must be added in the same order as the columns in colModelUsers and
 					// the CELL_* indexes, because the update methods address cells by those
 					// indexes.
-					row.Cells.Add(cell01);
+					row.Cells.Add(statusCell);
 					row.Cells.Add(new XPTable.Models.Cell(userName));										
-					row.Cells.Add(cell09);
+					row.Cells.Add(fidelityCell);
 					row.Cells.Add(new XPTable.Models.Cell((object)score));					
 					row.Cells.Add(new XPTable.Models.Cell((object)playedMatches));					
 
 					// With UserSex.Undefined the sex cell gets no image and no tooltip.
 					if (sex == UserSex.Male)
 					{
-						cell08.Image = Properties.Resources.Male;
-						cell08.ImageSizeMode = XPTable.Models.ImageSizeMode.Normal;
-						cell08.ToolTipText = "M";
+						sexCell.Image = Properties.Resources.Male;
+						sexCell.ImageSizeMode = XPTable.Models.ImageSizeMode.Normal;
+						sexCell.ToolTipText = "M";
 					}
 					else if (sex == UserSex.Female)
 					{
-						cell08.Image = Properties.Resources.Female;
-						cell08.ImageSizeMode = XPTable.Models.ImageSizeMode.Normal;
-						cell08.ToolTipText = "F";
+						sexCell.Image = Properties.Resources.Female;
+						sexCell.ImageSizeMode = XPTable.Models.ImageSizeMode.Normal;
+						sexCell.ToolTipText = "F";
 					}
 				
-					row.Cells.Add(cell08);
-					row.Cells.Add(cell05);
+					row.Cells.Add(sexCell);
+					row.Cells.Add(provinceCell);
 
 					this.tblModelUsers.Rows.Add(row);
 
