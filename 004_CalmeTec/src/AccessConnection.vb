@@ -128,7 +128,6 @@ Public Class AccessConnection
     Public Function InsertDS(ByVal ds As DataSet, ByVal TableName As String, ByVal FieldsZero As String) As Long
         Dim cmdData As New OleDbCommand
         Dim da As New OleDbDataAdapter
-        Dim tm As New DataTableMapping
 
         Dim cb As New OleDbCommandBuilder(da)
 

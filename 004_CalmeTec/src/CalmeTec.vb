@@ -527,17 +527,17 @@ Public Class Mail
         clMailMessage.BodyEncoding = System.Text.Encoding.GetEncoding("iso-8859-1")
 
         'Alternate for plain-text clients.
-        Dim htmlView As System.Net.Mail.AlternateView = _
+        Dim plainView As System.Net.Mail.AlternateView = _
         System.Net.Mail.AlternateView.CreateAlternateViewFromString( _
         EmailBody, Nothing, "text/plain")
-        htmlView.TransferEncoding = System.Net.Mime.TransferEncoding.QuotedPrintable
+        plainView.TransferEncoding = System.Net.Mime.TransferEncoding.QuotedPrintable
         ' The plain-text view goes first and the HTML view last, because clients show the last
         ' multipart/alternative part they can render.
-        clMailMessage.AlternateViews.Add(htmlView)
+        clMailMessage.AlternateViews.Add(plainView)
 
         clAlternate = _
         System.Net.Mail.AlternateView.CreateAlternateViewFromString( _
-        EmailBody.ToString, Nothing, "text/html")
+        EmailBody, Nothing, "text/html")
         clAlternate.TransferEncoding = System.Net.Mime.TransferEncoding.QuotedPrintable
         clMailMessage.AlternateViews.Add(clAlternate)
 
@@ -575,7 +575,7 @@ Public Class Mail
         End With
 
 
-        clSmtp = New System.Net.Mail.SmtpClient(EmailServer.ToString)
+        clSmtp = New System.Net.Mail.SmtpClient(EmailServer)
         clSmtp.UseDefaultCredentials = True
         clSmtp.Host = m_EmailServer
 
@@ -583,7 +583,7 @@ Public Class Mail
         ' name as the domain.
         If UserDefaultCredentials = False Then
             clSmtp.Credentials = New System.Net.NetworkCredential( _
-            EmailFrom, Password, EmailServer.ToString)
+            EmailFrom, Password, EmailServer)
 
         End If
 
@@ -597,8 +597,6 @@ Public Class Mail
 
 
     Public Sub EmailSendSub()
-        Dim Ris As Integer
-
-        Ris = EmailSend()
+        EmailSend()
     End Sub
 End Class

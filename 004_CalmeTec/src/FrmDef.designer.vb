@@ -22,7 +22,7 @@ Partial Class FrmDef
     Friend WithEvents cmdChiudi As System.Windows.Forms.Button
     Friend WithEvents cboLog As System.Windows.Forms.ComboBox
     Friend WithEvents cboNM As System.Windows.Forms.ComboBox
-    Friend WithEvents lnlNM As System.Windows.Forms.Label
+    Friend WithEvents lblNM As System.Windows.Forms.Label
     Friend WithEvents cmdApri As System.Windows.Forms.Button
     Friend WithEvents lblDominio As System.Windows.Forms.Label
     Friend WithEvents txtDominio As System.Windows.Forms.TextBox
@@ -38,7 +38,7 @@ Partial Class FrmDef
         Me.cmdApri = New System.Windows.Forms.Button
         Me.cmdChiudi = New System.Windows.Forms.Button
         Me.cboNM = New System.Windows.Forms.ComboBox
-        Me.lnlNM = New System.Windows.Forms.Label
+        Me.lblNM = New System.Windows.Forms.Label
         Me.lblDominio = New System.Windows.Forms.Label
         Me.txtDominio = New System.Windows.Forms.TextBox
         Me.GrpDestinazione = New System.Windows.Forms.GroupBox
@@ -100,13 +100,13 @@ Partial Class FrmDef
         Me.cboNM.Size = New System.Drawing.Size(242, 21)
         Me.cboNM.TabIndex = 0
         '
-        'lnlNM
+        'lblNM
         '
-        Me.lnlNM.Location = New System.Drawing.Point(24, 53)
-        Me.lnlNM.Name = "lnlNM"
-        Me.lnlNM.Size = New System.Drawing.Size(64, 16)
-        Me.lnlNM.TabIndex = 5
-        Me.lnlNM.Text = "Macchina"
+        Me.lblNM.Location = New System.Drawing.Point(24, 53)
+        Me.lblNM.Name = "lblNM"
+        Me.lblNM.Size = New System.Drawing.Size(64, 16)
+        Me.lblNM.TabIndex = 5
+        Me.lblNM.Text = "Macchina"
         '
         'lblDominio
         '
@@ -173,7 +173,7 @@ Partial Class FrmDef
         Me.Controls.Add(Me.txtDominio)
         Me.Controls.Add(Me.lblDominio)
         Me.Controls.Add(Me.cboNM)
-        Me.Controls.Add(Me.lnlNM)
+        Me.Controls.Add(Me.lblNM)
         Me.Controls.Add(Me.cmdChiudi)
         Me.Controls.Add(Me.cmdApri)
         Me.Controls.Add(Me.cboLog)

@@ -10,7 +10,7 @@ Public Class FrmDef
         Me.Close()
     End Sub
 
-    Private Sub FrmDelete_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub FrmDef_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         clEvent.PopolaCboMachineName(cboNM)
 
         txtDominio.Text = clEvent.NetWorkName
@@ -23,13 +23,13 @@ Public Class FrmDef
         lstSource.SelectedItem = clEvent.SourceName
 
         Select Case IdOp
-            Case 0
+            Case IdOperation.Open
                 Me.Text = "Apri Log"
                 cmdApri.Text = "Apri"
-            Case 2
+            Case IdOperation.Delete
                 Me.Text = "Cancella Log Applicazione"
                 cmdApri.Text = "Cancella"
-            Case 4
+            Case IdOperation.ExportApplication
                 Me.Text = "Seleziona applicazione"
                 cmdApri.Text = "Esporta"
                 ' Slashes and colons in the current date and time are not allowed in file names,
@@ -48,7 +48,7 @@ Public Class FrmDef
                     End If
                 Next
 
-            Case 5
+            Case IdOperation.ExportLog
                 Me.Text = "Seleziona Contenitore"
                 cmdApri.Text = "Esporta"
                 txtFileName.Text = Application.StartupPath & "\LogEvent" & Replace(Replace(Now, "/", "."), ":", ".") & ".txt"
@@ -62,7 +62,7 @@ Public Class FrmDef
                         ctrl.Top += 60
                     End If
                 Next
-            Case 6
+            Case IdOperation.Clear
                 Me.Text = "Selezione Contenitore"
                 cmdApri.Text = "Pulisci"
 
@@ -97,8 +97,8 @@ Public Class FrmDef
             Exit Sub
         End If
 
-        ' Operations 5 and 6 act on the whole log, so they need no source.
-        If lstSource.SelectedItem Is Nothing And IdOp <> 5 And IdOp <> 6 Then
+        ' ExportLog and Clear act on the whole log, so they need no source.
+        If lstSource.SelectedItem Is Nothing And IdOp <> IdOperation.ExportLog And IdOp <> IdOperation.Clear Then
             MsgBox("Per questa operazione è necessario selezionare un'applicazione.", MsgBoxStyle.Information, "Mancata selezione")
             Exit Sub
         End If
@@ -118,11 +118,11 @@ Public Class FrmDef
         clEvent.SourceName = lstSource.SelectedItem
 
         Select Case IdOp
-            Case 0
+            Case IdOperation.Open
                 ' The confirmed selection stays in clEvent for the caller to load.
                 Me.Close()
                 Exit Sub
-            Case 2
+            Case IdOperation.Delete
                 If lstSource.SelectedItem Is Nothing Then Exit Sub
                 clEvent.SourceName = lstSource.SelectedItems(0)
                 clEvent.DeleteSource()
@@ -130,20 +130,20 @@ Public Class FrmDef
 
                 ' Refills the list so the deleted source disappears while the form stays open.
                 clEvent.PopolaLstSource(lstSource)
-            Case 4
+            Case IdOperation.ExportApplication
                 Cursor = Cursors.WaitCursor
                 clEvent.ExportLog(txtFileName.Text, False)
                 Cursor = Cursors.Arrow
                 MsgBox("Esportazione effettuata con successo.", MsgBoxStyle.Information, "Operazione riuscita")
                 Me.Close()
-            Case 5
+            Case IdOperation.ExportLog
                 Cursor = Cursors.WaitCursor
                 clEvent.ExportLog(txtFileName.Text, True)
 
                 Cursor = Cursors.Arrow
                 MsgBox("Esportazione effettuata con successo.", MsgBoxStyle.Information, "Operazione riuscita")
                 Me.Close()
-            Case 6
+            Case IdOperation.Clear
                 ' The three standard Windows logs are never cleared from here.
                 If clEvent.Log = "Application" Or clEvent.Log = "Security" Or clEvent.Log = "System" Then
                     MsgBox("Impossibile cancellare il log di sistema.", MsgBoxStyle.Information, "Errore pulitura")

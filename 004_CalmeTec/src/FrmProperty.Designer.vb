@@ -38,8 +38,8 @@ Partial Class FrmProperty
     Friend WithEvents lblDataVal As System.Windows.Forms.Label
     Friend WithEvents lblDescrizione As System.Windows.Forms.Label
     Friend WithEvents txtDescrizioneVal As System.Windows.Forms.TextBox
-    Friend WithEvents lblOK As System.Windows.Forms.Button
-    Friend WithEvents lblAnnulla As System.Windows.Forms.Button
+    Friend WithEvents cmdOK As System.Windows.Forms.Button
+    Friend WithEvents cmdAnnulla As System.Windows.Forms.Button
     Friend WithEvents ImgLst As System.Windows.Forms.ImageList
     Friend WithEvents pctTipo As System.Windows.Forms.PictureBox
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
@@ -66,8 +66,8 @@ Partial Class FrmProperty
         Me.lblTipo = New System.Windows.Forms.Label
         Me.lblOra = New System.Windows.Forms.Label
         Me.lblData = New System.Windows.Forms.Label
-        Me.lblOK = New System.Windows.Forms.Button
-        Me.lblAnnulla = New System.Windows.Forms.Button
+        Me.cmdOK = New System.Windows.Forms.Button
+        Me.cmdAnnulla = New System.Windows.Forms.Button
         Me.ImgLst = New System.Windows.Forms.ImageList(Me.components)
         Me.TabControl1.SuspendLayout()
         Me.TabEvento.SuspendLayout()
@@ -267,23 +267,23 @@ Partial Class FrmProperty
         Me.lblData.TabIndex = 0
         Me.lblData.Text = "Data"
         '
-        'lblOK
+        'cmdOK
         '
-        Me.lblOK.FlatStyle = System.Windows.Forms.FlatStyle.System
-        Me.lblOK.Location = New System.Drawing.Point(247, 400)
-        Me.lblOK.Name = "lblOK"
-        Me.lblOK.Size = New System.Drawing.Size(80, 25)
-        Me.lblOK.TabIndex = 1
-        Me.lblOK.Text = "&Ok"
+        Me.cmdOK.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.cmdOK.Location = New System.Drawing.Point(247, 400)
+        Me.cmdOK.Name = "cmdOK"
+        Me.cmdOK.Size = New System.Drawing.Size(80, 25)
+        Me.cmdOK.TabIndex = 1
+        Me.cmdOK.Text = "&Ok"
         '
-        'lblAnnulla
+        'cmdAnnulla
         '
-        Me.lblAnnulla.FlatStyle = System.Windows.Forms.FlatStyle.System
-        Me.lblAnnulla.Location = New System.Drawing.Point(337, 400)
-        Me.lblAnnulla.Name = "lblAnnulla"
-        Me.lblAnnulla.Size = New System.Drawing.Size(80, 25)
-        Me.lblAnnulla.TabIndex = 2
-        Me.lblAnnulla.Text = "&Annulla"
+        Me.cmdAnnulla.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.cmdAnnulla.Location = New System.Drawing.Point(337, 400)
+        Me.cmdAnnulla.Name = "cmdAnnulla"
+        Me.cmdAnnulla.Size = New System.Drawing.Size(80, 25)
+        Me.cmdAnnulla.TabIndex = 2
+        Me.cmdAnnulla.Text = "&Annulla"
         '
         'ImgLst
         '
@@ -297,8 +297,8 @@ Partial Class FrmProperty
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
         Me.ClientSize = New System.Drawing.Size(444, 431)
         Me.ControlBox = False
-        Me.Controls.Add(Me.lblAnnulla)
-        Me.Controls.Add(Me.lblOK)
+        Me.Controls.Add(Me.cmdAnnulla)
+        Me.Controls.Add(Me.cmdOK)
         Me.Controls.Add(Me.TabControl1)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.Name = "FrmProperty"

@@ -5,14 +5,14 @@ Public Class FrmProperty
         InitializeComponent()
     End Sub
 
-    Private Sub lblOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lblOK.Click
+    Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
         Close()
     End Sub
 
     ''' <summary>
     ''' Does the same as Ok; no DialogResult is set, so callers can't tell which was pressed.
     ''' </summary>
-    Private Sub lblAnnulla_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lblAnnulla.Click
+    Private Sub cmdAnnulla_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdAnnulla.Click
         Close()
     End Sub
 End Class

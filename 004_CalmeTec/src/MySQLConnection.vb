@@ -1,7 +1,5 @@
 Imports MySql.Data.MySqlClient
 Imports System.Xml
-Imports System.Data.Common
-Imports CalmeTec.NetRegStg
 ''' <summary>
 ''' Opens a new MySQL connection for each call, with pooling off, using settings read from an XML
 ''' file.
@@ -110,8 +108,6 @@ Public Class MySQLConnection
 
     Public Overridable Function GetConn() As MySql.Data.MySqlClient.MySqlConnection
         Dim StrConex As String
-        Dim colRows As New Collection
-        Dim regKey As New cRegStg
 
         If LoadDBSettings("") = False Then
             Return Nothing
@@ -130,8 +126,6 @@ Public Class MySQLConnection
 
         GetConn = Conn
 
-        colRows = Nothing
-        regKey = Nothing
         ' Conn is cleared before returning, so only the returned object refers to the open
         ' connection, and callers close it through cmd.Connection.
         Conn = Nothing
@@ -248,7 +242,6 @@ Public Class MySQLConnection
         Dim cmd As New MySqlCommand
         Dim cmb As MySqlCommandBuilder
         Dim da As New MySqlDataAdapter
-        Dim dm As New DataTableMapping
 
 
         Dim newInsert As Integer

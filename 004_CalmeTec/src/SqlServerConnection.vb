@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.Data.Common
 Imports System.Xml
 Imports CalmeTec.NetRegStg
 ''' <summary>
@@ -257,7 +256,6 @@ Public Class SqlServerConnection
         Dim cmd As New SqlCommand
         Dim cmb As SqlCommandBuilder
         Dim da As New SqlDataAdapter
-        Dim dm As New DataTableMapping
 
         Dim newInsert As Long
         cmb = New SqlCommandBuilder(da)

@@ -96,9 +96,7 @@ Public Class cEventObject
     ''' </summary>
     Public Sub LvwAddEventItem(ByVal lvw As ListView, ByVal Entry As EventLogEntry)
 
-        Dim EventItem As New ListViewItem
-
-        EventItem = lvw.Items.Add(Entry.EntryType.ToString)
+        Dim EventItem As ListViewItem = lvw.Items.Add(Entry.EntryType.ToString)
 
         Select Case Entry.EntryType
 
@@ -231,10 +229,7 @@ Public Class cEventObject
 
     Public Sub DeleteSource()
 
-        Dim oEventLog As New EventLog
-
         If EventLog.SourceExists(SourceName, MachineName) Then EventLog.DeleteEventSource(SourceName, MachineName)
-        oEventLog.Dispose()
 
     End Sub
 
@@ -312,7 +307,7 @@ Public Class cEventObject
 
     Public Sub PopolaCboMachineName(ByVal cbo As ComboBox)
 
-        Dim colNet As New Collection
+        Dim colNet As Collection
         Dim intInd As Integer
 
         colNet = GetMachineNames()

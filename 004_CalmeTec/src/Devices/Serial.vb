@@ -81,7 +81,6 @@ Public Class Serial
     ''' </summary>
     Public Shared Function GetCPUID() As String
         Dim sProccessorId As String = String.Empty
-        Dim sPID As String = String.Empty
 
         Dim mc As New ManagementClass("Win32_Processor")
 
