@@ -78,7 +78,7 @@ namespace VelveMex.LorraNor.ClientApplication
 			MessageBox.Show(this, text, "LorraNor", MessageBoxButtons.OK, MessageBoxIcon.Information);
 		}
 
-		#region Connection (A2)
+		#region Connection
 
 		private void OnMenuFileConnect(object sender, EventArgs e)
 		{
@@ -229,7 +229,7 @@ namespace VelveMex.LorraNor.ClientApplication
 
 		#endregion
 
-		#region Users, chat, status (A3, A4, A6)
+		#region Users, chat, status
 
 		private void UserArrived(Guid id, string name, string profile, bool announce)
 		{
@@ -378,7 +378,7 @@ namespace VelveMex.LorraNor.ClientApplication
 
 		#endregion
 
-		#region Rooms (A5)
+		#region Rooms
 
 		private void AddRoom(Guid id, string name)
 		{
@@ -425,7 +425,7 @@ namespace VelveMex.LorraNor.ClientApplication
 
 		#endregion
 
-		#region Contacts (A7)
+		#region Contacts
 
 		private static List<string> LoadContacts(string valueName)
 		{
@@ -548,7 +548,7 @@ namespace VelveMex.LorraNor.ClientApplication
 
 		#endregion
 
-		#region Tables (A8)
+		#region Tables
 
 		/// <summary>
 		/// Shows a table of the current room; a table of another room where the user now sits makes it enter that room.

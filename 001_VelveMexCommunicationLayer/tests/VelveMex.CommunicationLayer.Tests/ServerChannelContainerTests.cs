@@ -54,7 +54,7 @@ namespace VelveMex.CommunicationLayer.Tests
 		}
 
 		[Fact]
-		public void M1_ConnectAnswers200BroadcastsMetadataAndRaisesUserConnected()
+		public void ConnectAnswers200BroadcastsMetadataAndRaisesUserConnected()
 		{
 			UserEventArgs connecting = null, connected = null;
 			server.UserConnecting += (s, e) => { connecting = e; e.UserMetadata = "<profile level=\"3\"/>"; e.IsAdmin = true; };
@@ -74,7 +74,7 @@ namespace VelveMex.CommunicationLayer.Tests
 		}
 
 		[Fact]
-		public void M1_ConnectRefusals()
+		public void ConnectRefusals()
 		{
 			Guid anna = Connect("anna");
 			Func<Guid, string, IMessage> connect = (id, name) => Answer(factory.CreateCommandMessageConnect(id, name, "pw"));
@@ -93,7 +93,7 @@ namespace VelveMex.CommunicationLayer.Tests
 		}
 
 		[Fact]
-		public void M2_DisconnectLeavesChannelsAnswersAndBroadcasts()
+		public void DisconnectLeavesChannelsAnswersAndBroadcasts()
 		{
 			Guid anna = Connect("anna"), bruno = Connect("bruno");
 			Guid channelId = server.CreateChannel("room");
@@ -115,7 +115,7 @@ namespace VelveMex.CommunicationLayer.Tests
 		}
 
 		[Fact]
-		public void M3_ChannelsCreateListAndGetById()
+		public void ChannelsCreateListAndGetById()
 		{
 			Guid anna = Connect("anna");
 			ChannelEventArgs created = null;
@@ -136,7 +136,7 @@ namespace VelveMex.CommunicationLayer.Tests
 		}
 
 		[Fact]
-		public void M3_DestroyChannelEmptiesItAndBroadcasts()
+		public void DestroyChannelEmptiesItAndBroadcasts()
 		{
 			Guid anna = Connect("anna");
 			Guid channelId = server.CreateChannel("room");
@@ -154,7 +154,7 @@ namespace VelveMex.CommunicationLayer.Tests
 		}
 
 		[Fact]
-		public void M4_UsersListByIdAndOnline()
+		public void UsersListByIdAndOnline()
 		{
 			Guid anna = Connect("anna"), bruno = Connect("bruno");
 			UserCollection users = CommProtocolMessageInterpreter.ParseResponseMessageGetUsers(Answer(factory.CreateCommandMessageGetUsers(anna)));
@@ -176,7 +176,7 @@ namespace VelveMex.CommunicationLayer.Tests
 		}
 
 		[Fact]
-		public void M5_SuspendedMatchHandlerAnswerReachesTheAsker()
+		public void SuspendedMatchHandlerAnswerReachesTheAsker()
 		{
 			Guid anna = Connect("anna");
 			Guid match = Guid.NewGuid();
@@ -194,7 +194,7 @@ namespace VelveMex.CommunicationLayer.Tests
 		}
 
 		[Fact]
-		public void M6_TournamentHandlerGetsStartAndItsAnswerReachesTheAsker()
+		public void TournamentHandlerGetsStartAndItsAnswerReachesTheAsker()
 		{
 			Guid anna = Connect("anna");
 			TorneoStatusEventArgs asked = null;
@@ -211,7 +211,7 @@ namespace VelveMex.CommunicationLayer.Tests
 		}
 
 		[Fact]
-		public void M7_DataMessagesReachOneUserEveryoneOrOnlyTheServer()
+		public void DataMessagesReachOneUserEveryoneOrOnlyTheServer()
 		{
 			Guid anna = Connect("anna"), bruno = Connect("bruno");
 			List<IMessage> seen = new List<IMessage>();
@@ -229,7 +229,7 @@ namespace VelveMex.CommunicationLayer.Tests
 		}
 
 		[Fact]
-		public void M7_ChannelMessageReachesOnlyThatChannelsUsers()
+		public void ChannelMessageReachesOnlyThatChannelsUsers()
 		{
 			Guid anna = Connect("anna"), bruno = Connect("bruno"), carla = Connect("carla");
 			Guid channelId = server.CreateChannel("room");
@@ -252,7 +252,7 @@ namespace VelveMex.CommunicationLayer.Tests
 		}
 
 		[Fact]
-		public void M8_M9_TwoClientsOverLoopbackTcp()
+		public void TwoClientsOverLoopbackTcp()
 		{
 			ServerTransport transport = new ServerTransport(server, "127.0.0.1", 0);
 			transport.Start();

@@ -20,7 +20,7 @@ using Message = VelveMex.CommunicationLayer.Message;
 namespace VelveMex.LorraNor.Tests
 {
 	/// <summary>
-	/// The connected jobs (A2-A8) between program windows, through the layer's own server container and transport on
+	/// The connected jobs between program windows, through the layer's own server container and transport on
 	/// loopback; the test answers in the game server's place where a job needs it.
 	/// </summary>
 	public class ConnectionTests

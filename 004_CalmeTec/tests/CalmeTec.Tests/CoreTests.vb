@@ -6,7 +6,7 @@ Imports Microsoft.Win32
 
 Public Class CoreTests
     <Fact>
-    Sub C1_WriteLog_appends_the_routine_event_and_error_to_the_named_file()
+    Sub WriteLog_appends_the_routine_event_and_error_to_the_named_file()
         Dim d As String = NewDir()
         Dim f As String = Settings(d, "LogSettings", "<Active>True</Active><LogPath>" & d & "</LogPath><LogApplicationName>Prova</LogApplicationName><FilenameWithNow>False</FilenameWithNow>")
         File.WriteAllText(Path.Combine(d, "Prova - Log.txt"), "prima" & vbCrLf)
@@ -22,7 +22,7 @@ Public Class CoreTests
     End Sub
 
     <Fact>
-    Sub C1_WriteLog_without_a_name_writes_Log_txt()
+    Sub WriteLog_without_a_name_writes_Log_txt()
         Dim d As String = NewDir()
         Dim clLog As New Log With {.LogPath = Path.Combine(d, "sub")}
         Assert.Equal(0, clLog.WriteLog("R"))
@@ -30,7 +30,7 @@ Public Class CoreTests
     End Sub
 
     <Fact>
-    Sub C2_SetXMLTagValue_then_GetXMLTagValue_on_a_settings_file()
+    Sub SetXMLTagValue_then_GetXMLTagValue_on_a_settings_file()
         Dim f As String = Settings(NewDir(), "Mail", "<Server id=""1"">old</Server><Port>25</Port>")
         Assert.Equal("old", XMLSettings.GetXMLTagValue("Server", "Mail", f))
         XMLSettings.SetXMLTagValue("Server", "Mail", "smtp.local", f)
@@ -42,7 +42,7 @@ Public Class CoreTests
     End Sub
 
     <Fact>
-    Sub C3_registry_keys_are_written_and_read_under_HKLM_SOFTWARE_Company_Product()
+    Sub registry_keys_are_written_and_read_under_HKLM_SOFTWARE_Company_Product()
         Registry.LocalMachine.CreateSubKey("SOFTWARE\CalmeTecProva\Prodotto\Opzioni").Close()
         Dim clReg As New cRegStg
         clReg.SetRegKey("CalmeTecProva", "Prodotto", "", "DBName", "club")
@@ -56,7 +56,7 @@ Public Class CoreTests
     End Sub
 
     <Fact>
-    Sub C4_UTF8_Encode_gives_one_char_per_byte_and_Decode_reverses_it()
+    Sub UTF8_Encode_gives_one_char_per_byte_and_Decode_reverses_it()
         Assert.Equal("Ciao", UTF8.Encode("Ciao"))
         Assert.Equal(3, UTF8.Encode("né").Length)
         Assert.Equal("né", UTF8.Decode(UTF8.Encode("né")))
@@ -64,7 +64,7 @@ Public Class CoreTests
     End Sub
 
     <Fact>
-    Sub C6_Crypto_round_trip_and_a_DBPasswordC_setting_is_decrypted()
+    Sub Crypto_round_trip_and_a_DBPasswordC_setting_is_decrypted()
         Dim secret As String = Crypto.Encrypt("pàssword")
         Assert.NotEqual("pàssword", secret)
         Assert.Equal("pàssword", Crypto.Decrypt(secret))
@@ -74,7 +74,7 @@ Public Class CoreTests
     End Sub
 
     <Fact>
-    Sub C7_DBFunctions_on_known_inputs()
+    Sub DBFunctions_on_known_inputs()
         Dim old As CultureInfo = Thread.CurrentThread.CurrentCulture
         Thread.CurrentThread.CurrentCulture = New CultureInfo("it-IT")
         Try
@@ -103,7 +103,7 @@ Public Class CoreTests
     End Sub
 
     <Fact>
-    Sub C8_OTP_length_and_alphabet()
+    Sub OTP_length_and_alphabet()
         Dim a As String = OTP.GeneraOTP()
         Assert.Matches("^[0-9A-Z]{16}$", a)
         Assert.NotEqual(a, OTP.GeneraOTP())
@@ -112,7 +112,7 @@ Public Class CoreTests
     End Sub
 
     <Fact>
-    Sub C9_WriteXMLDateField_rewrites_only_the_watched_element()
+    Sub WriteXMLDateField_rewrites_only_the_watched_element()
         Dim sw As New StringWriter
         Dim w As New WriteXMLDateField(sw, "Nascita")
         w.WriteStartElement("Socio")

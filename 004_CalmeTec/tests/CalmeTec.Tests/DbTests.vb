@@ -9,7 +9,7 @@ Public Class DbTests
     End Function
 
     <Fact>
-    Sub C12_MySQLConnection_against_MariaDB()
+    Sub MySQLConnection_against_MariaDB()
         Dim cn As MySQLConnection = Db()
         Assert.Equal(0, cn.ExecuteSQL("DROP TABLE IF EXISTS soci"))
         Assert.Equal(0, cn.ExecuteSQL("CREATE TABLE soci (iId INT AUTO_INCREMENT PRIMARY KEY, Nome VARCHAR(40), Eta INT)"))
@@ -30,7 +30,7 @@ Public Class DbTests
     End Sub
 
     <Fact>
-    Sub C12_errors_come_back_as_codes()
+    Sub errors_come_back_as_codes()
         Dim cn As MySQLConnection = Db()
         Assert.True(cn.ExecuteSQL("SELEC niente") < 0)
         Assert.True(cn.ExecuteScalar("SELECT * FROM tabella_assente") < 0)

@@ -18,7 +18,7 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Sub C13_RaiseEv_creates_the_missing_source_then_writes()
+    Sub RaiseEv_creates_the_missing_source_then_writes()
         FreshLog()
         Raise("ProvaSrc", "primo", EventLogEntryType.Warning)
         Raise("ProvaSrc", "secondo", EventLogEntryType.Error)
@@ -29,7 +29,7 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Sub C13_cError_handlers_show_the_error_then_log_it()
+    Sub cError_handlers_show_the_error_then_log_it()
         FreshLog()
         cError.Initialize(Environment.MachineName, LogName, "ProvaErr")
         Dim boxes As New List(Of String)
@@ -67,7 +67,7 @@ Public Class EventTests
     End Function
 
     <Fact>
-    Sub C14_FrmMain_opens_lists_sorts_shows_exports_and_clears_a_log()
+    Sub FrmMain_opens_lists_sorts_shows_exports_and_clears_a_log()
         FreshLog()
         Raise("ViewerSrc", "b", EventLogEntryType.Warning)
         Raise("AltraSrc", "altro", EventLogEntryType.Information)
@@ -124,7 +124,7 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Sub C14_with_an_MDI_owner_the_viewer_is_a_maximised_child_and_its_File_items_join_the_owner_menu()
+    Sub with_an_MDI_owner_the_viewer_is_a_maximised_child_and_its_File_items_join_the_owner_menu()
         Dim owner As New Form With {.IsMdiContainer = True, .Menu = New MainMenu}
         owner.Menu.MenuItems.Add("&File").MenuItems.Add("&Esci")
         owner.Show()
@@ -153,7 +153,7 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Sub C14_the_source_list_keeps_a_name_that_begins_another()
+    Sub the_source_list_keeps_a_name_that_begins_another()
         FreshLog()
         Raise("ProvaLunga", "a", EventLogEntryType.Information)
         Raise("Prova", "b", EventLogEntryType.Information)
@@ -163,7 +163,7 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Sub C15_machine_names_fall_back_to_this_machine_without_a_directory()
+    Sub machine_names_fall_back_to_this_machine_without_a_directory()
         Dim clObj As New cEventObject With {.NetWorkName = ""}
         Assert.Contains(Environment.MachineName, clObj.GetMachineNames().Cast(Of String)())
         Dim cbo As New ComboBox

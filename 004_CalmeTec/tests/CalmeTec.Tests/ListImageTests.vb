@@ -20,7 +20,7 @@ Public Class ListImageTests
     End Function
 
     <Fact>
-    Sub C10_ListViewColumnSorter_numbers_as_numbers_text_case_insensitive_and_both_orders()
+    Sub ListViewColumnSorter_numbers_as_numbers_text_case_insensitive_and_both_orders()
         Dim lv As ListView = Grid({"b", "10"}, {"C", "9"}, {"a", "100"})
         Dim sorter As New ListViewColumnSorter With {.SortColumn = 1, .Order = SortOrder.Ascending}
         lv.ListViewItemSorter = sorter
@@ -35,7 +35,7 @@ Public Class ListImageTests
     End Sub
 
     <Fact>
-    Sub C10_ListViewItemComparer_orders_day_month_year_dates_and_numbers()
+    Sub ListViewItemComparer_orders_day_month_year_dates_and_numbers()
         Dim lv As ListView = Grid({"01/03/2021", "42"}, {"05/12/2020", "1234"}, {"28/02/2021", "7"})
         lv.ListViewItemSorter = New ListViewItemComparer(0, True)
         Dim old = Threading.Thread.CurrentThread.CurrentCulture
@@ -55,7 +55,7 @@ Public Class ListImageTests
     End Sub
 
     <Fact>
-    Sub C10_PopolaGriglia_fills_from_the_Tag_columns_and_GetDatatableFromGrid_reads_back()
+    Sub PopolaGriglia_fills_from_the_Tag_columns_and_GetDatatableFromGrid_reads_back()
         Dim dt As New DataTable
         dt.Columns.Add("iId", GetType(Integer))
         dt.Columns.Add("Nome")
@@ -96,7 +96,7 @@ Public Class ListImageTests
     End Function
 
     <Fact>
-    Sub C11_ImageUtil_resize_crop_overlay_and_merge_sizes_and_placement()
+    Sub ImageUtil_resize_crop_overlay_and_merge_sizes_and_placement()
         Dim d As String = NewDir()
         Dim wide As String = Picture(d, "wide.jpg", 800, 600, Color.Blue, ImageFormat.Jpeg)
         Dim tall As String = Picture(d, "tall.png", 600, 800, Color.Blue, ImageFormat.Png)
