@@ -139,7 +139,7 @@ namespace VelveMex.CommunicationLayer
 
 		public IMessage CreateResponseMessageCreateChannel(IMessage sourceMessage, Guid channelId)
 		{
-			return CreateResponseMessage(sourceMessage, MessageTypes.Document, 200, new XAttribute("channelId", channelId));
+			return CreateResponseMessage(sourceMessage, MessageTypes.Document, (int)CommProtocolStatusCodes.Ok, new XAttribute("channelId", channelId));
 		}
 
 		public IMessage CreateResponseMessageGetUsers(IMessage sourceMessage, UserCollection users)
@@ -154,21 +154,21 @@ namespace VelveMex.CommunicationLayer
 					elements[i++] = UserElement(user);
 				}
 			}
-			return CreateResponseMessage(sourceMessage, MessageTypes.Document, 200, elements);
+			return CreateResponseMessage(sourceMessage, MessageTypes.Document, (int)CommProtocolStatusCodes.Ok, elements);
 		}
 
 		public IMessage CreateResponseMessageGetUserById(IMessage sourceMessage, IUser user)
 		{
 			if(user == null)
 			{
-				return CreateResponseMessage(sourceMessage, MessageTypes.Error, 404);
+				return CreateResponseMessage(sourceMessage, MessageTypes.Error, (int)CommProtocolStatusCodes.NotFound);
 			}
-			return CreateResponseMessage(sourceMessage, MessageTypes.Document, 200, UserElement(user));
+			return CreateResponseMessage(sourceMessage, MessageTypes.Document, (int)CommProtocolStatusCodes.Ok, UserElement(user));
 		}
 
 		public IMessage CreateResponseMessageIsUserOnline(IMessage sourceMessage, bool online)
 		{
-			return CreateResponseMessage(sourceMessage, MessageTypes.Document, 200, new XAttribute("online", online));
+			return CreateResponseMessage(sourceMessage, MessageTypes.Document, (int)CommProtocolStatusCodes.Ok, new XAttribute("online", online));
 		}
 
 		public IMessage CreateResponseMessageGetChannels(IMessage sourceMessage, ChannelCollection channels)
@@ -178,26 +178,26 @@ namespace VelveMex.CommunicationLayer
 			{
 				elements.Add(ChannelElement(channel));
 			}
-			return CreateResponseMessage(sourceMessage, MessageTypes.Document, 200, elements.ToArray());
+			return CreateResponseMessage(sourceMessage, MessageTypes.Document, (int)CommProtocolStatusCodes.Ok, elements.ToArray());
 		}
 
 		public IMessage CreateResponseMessageGetChannelById(IMessage sourceMessage, IChannel channel)
 		{
 			if(channel == null)
 			{
-				return CreateResponseMessage(sourceMessage, MessageTypes.Error, 404);
+				return CreateResponseMessage(sourceMessage, MessageTypes.Error, (int)CommProtocolStatusCodes.NotFound);
 			}
-			return CreateResponseMessage(sourceMessage, MessageTypes.Document, 200, ChannelElement(channel));
+			return CreateResponseMessage(sourceMessage, MessageTypes.Document, (int)CommProtocolStatusCodes.Ok, ChannelElement(channel));
 		}
 
 		public IMessage CreateResponseMessageLeavedMatch(IMessage sourceMessage, Guid matchId, int lostPosition)
 		{
-			return CreateResponseMessage(sourceMessage, MessageTypes.Document, 200, new XAttribute("matchId", matchId), new XAttribute("position", lostPosition));
+			return CreateResponseMessage(sourceMessage, MessageTypes.Document, (int)CommProtocolStatusCodes.Ok, new XAttribute("matchId", matchId), new XAttribute("position", lostPosition));
 		}
 
 		public IMessage CreateResponseMessageGetStatusTorneoAndStart(IMessage sourceMessage, int status, int torneoID, int turnoID, string metadata)
 		{
-			return CreateResponseMessage(sourceMessage, MessageTypes.Document, 200, new XAttribute("stato", status),
+			return CreateResponseMessage(sourceMessage, MessageTypes.Document, (int)CommProtocolStatusCodes.Ok, new XAttribute("stato", status),
 				new XAttribute("torneoId", torneoID), new XAttribute("turnoId", turnoID), new XAttribute("metadata", metadata ?? string.Empty));
 		}
 

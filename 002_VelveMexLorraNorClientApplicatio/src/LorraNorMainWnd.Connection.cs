@@ -153,9 +153,9 @@ namespace VelveMex.LorraNor.ClientApplication
 		{
 			switch (statusCode)
 			{
-				case 400: return "Accesso negato: nome utente o password non validi.";
-				case 401: return "Accesso negato: l'utente " + user + " è già connesso.";
-				case 406: return "Accesso negato: la data e l'ora di questo computer non corrispondono a quelle del server. Correggile e riprova.";
+				case (int)CommProtocolStatusCodes.InvalidCredentials: return "Accesso negato: nome utente o password non validi.";
+				case (int)CommProtocolStatusCodes.AlreadyConnected: return "Accesso negato: l'utente " + user + " è già connesso.";
+				case (int)CommProtocolStatusCodes.OutTimeRange: return "Accesso negato: la data e l'ora di questo computer non corrispondono a quelle del server. Correggile e riprova.";
 				default: return "Accesso negato dal server di gioco (codice " + statusCode + ").";
 			}
 		}
