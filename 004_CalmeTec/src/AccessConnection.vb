@@ -20,7 +20,7 @@ Public Class AccessConnection
             m_DBPassword = value
         End Set
     End Property
-    Private Sub LoadDBSettins()
+    Private Sub LoadDBSettings()
         DBPath = XMLSettings.GetXMLTagValue("DBPath", "DBSettings", "")
         DBPassword = XMLSettings.GetXMLTagValue("DBPassword", "DBSettings", "")
         Try
@@ -46,7 +46,7 @@ Public Class AccessConnection
     Public Function GetConn() As DbConnection
 
         Dim cn As New OleDbConnection
-        If DBPath = "" Then LoadDBSettins()
+        If DBPath = "" Then LoadDBSettings()
         If DBPassword = "" Then
             cn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & DBPath & ""
         Else
